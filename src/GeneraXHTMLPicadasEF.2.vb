@@ -191,7 +191,7 @@ Partial Public Class GeneraXHTMLPicadasEF
                     ' preferred, then one starting after Fech. If there is no open-ended row,
                     ' ExisteHorario ends False and the day is skipped. Horario is only ever taken
                     ' from open-ended rows.
-                    Dim ExisteHorario As Boolean = Persona.HORARIOSPERSONAS.Any(Function(x) x.FECHAFIN >= Fech AndAlso x.FECHAINICIO <= Fech)
+                    Dim ExisteHorario As Boolean = Persona.HORARIOSPERSONAS.Any(Function(x) x.FECHAFIN IsNot Nothing AndAlso x.FECHAFIN >= Fech AndAlso x.FECHAINICIO <= Fech)
 
                     If ExisteHorario = False Then
                         ExisteHorario = Persona.HORARIOSPERSONAS.Any(Function(x) x.FECHAFIN Is Nothing)
@@ -1792,7 +1792,7 @@ Partial Public Class GeneraXHTMLPicadasEF
 
                 ' The old file is removed first so it is replaced rather than added to.
                 If File.Exists(FicheroDestino) = True Then File.Delete(FicheroDestino)
-                xhtml.CrearXHTML(UnModelo.FICHEROS.FICHERO, FicheroDestino, BloquesPlantilla.ToArray)
+                xhtml.CrearXHTML(pl.FICHEROS.FICHERO, FicheroDestino, BloquesPlantilla.ToArray)
 
             Else
 

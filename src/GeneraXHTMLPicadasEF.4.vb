@@ -20,6 +20,17 @@ Partial Public Class GeneraXHTMLPicadasEF
         End Try
     End Function
 
+    ''' <summary>
+    ''' The times of the schedule and turn on Fecha: the row whose dates cover it, else the row
+    ''' without dates.
+    ''' </summary>
+    Private Function CargaHorario(bd As parlamentoEntities, IDHORARIO As Integer?, IdTurno As Integer?, Fecha As Date) As EXCEPCIONESHORARIOS
+        Dim Excepciones = bd.EXCEPCIONESHORARIOS.Where(Function(x) x.IDHORARIO = IDHORARIO And x.IDTURNO = IdTurno).ToList
+        Dim Excepcion = (From x In Excepciones Where x.FECHAINICIO <= Fecha And x.FECHAFIN >= Fecha).FirstOrDefault
+        If Excepcion Is Nothing Then Excepcion = Excepciones.First(Function(x) x.FECHAINICIO Is Nothing)
+        Return Excepcion
+    End Function
+
     Private Sub Cabedepa(ByVal BloquesPlantilla As List(Of BloquesXHTML), ByVal Departamento As String)
         Try
             Dim LParam As New List(Of ParametroXHTML)

@@ -156,9 +156,9 @@ Partial Public Class ListadosParlamento
                         ' NUMERODEDIAS and the worked-time columns must be non-null; .Value throws
                         ' otherwise and the whole list fails.
                         AsiWeb.Ndias = x.NUMERODEDIAS.Value
-                        ' Minutes become "HHmm" text, for example 450 gives "0730". ts.Hours drops
-                        ' whole days, so 1500 minutes gives "0100".
-                        Dim ts As TimeSpan = TimeSpan.FromMinutes(x.HORASTRABAJADASMAÑANA_D.Value)
+                        ' Ticks become "HHmm" text, for example 7 h 30 min gives "0730". ts.Hours
+                        ' drops whole days, so 25 hours gives "0100".
+                        Dim ts As TimeSpan = TimeSpan.FromTicks(x.HORASTRABAJADASMAÑANA_D.Value)
                         AsiWeb.HorasTraManana = ts.Hours.ToString.PadLeft(2, "0") & ts.Minutes.ToString.PadLeft(2, "0")
                         ts = TimeSpan.FromTicks(x.HORASTRABAJADASTARDE_D.Value)
                         AsiWeb.HorasTraTarde = ts.Hours.ToString.PadLeft(2, "0") & ts.Minutes.ToString.PadLeft(2, "0")
