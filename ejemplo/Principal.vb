@@ -10,6 +10,7 @@ Module Principal
             Console.WriteLine("Uso: Ejemplo.exe inicio(yyyy-MM-dd) fin(yyyy-MM-dd) carpeta [actualizames]")
             Return 1
         End If
+        Console.OutputEncoding = New Text.UTF8Encoding(False)
         Dim FechaInicio As Date = Date.ParseExact(args(0), "yyyy-MM-dd", Nothing)
         Dim FechaFin As Date = Date.ParseExact(args(1), "yyyy-MM-dd", Nothing)
         Dim Carpeta As String = args(2)

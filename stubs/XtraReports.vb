@@ -74,7 +74,6 @@ Namespace DevExpress.XtraReports.UI
                 hoja.Linea(etiqueta & Texto(valor), nivel, hoja.Normal)
                 Return
             End If
-            If nivel > 10 Then Return ' a cycle between objects would never end
             If etiqueta <> "" Then
                 hoja.Linea(etiqueta.TrimEnd(), nivel, hoja.Normal)
                 nivel += 1
