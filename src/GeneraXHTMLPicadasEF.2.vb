@@ -1070,7 +1070,7 @@ Partial Public Class GeneraXHTMLPicadasEF
 
                                         PicAsi.HorasIncumplimiento = Horainc.Hours.ToString.PadLeft(2, "0") & ":" & Horainc.Minutes.ToString.PadLeft(2, "0")
                                         If Horainc < HoraCero Then
-                                            PicAsi.HorasIncumplimiento = "-" & Horainc.Hours.ToString.PadLeft(2, "0") & ":" & Math.Abs(Horainc.Minutes).ToString.PadLeft(2, "0")
+                                            PicAsi.HorasIncumplimiento = "-" & Math.Abs(Horainc.Hours).ToString.PadLeft(2, "0") & ":" & Math.Abs(Horainc.Minutes).ToString.PadLeft(2, "0")
                                         End If
 
                                         If Horainc = HoraCero Then
@@ -1623,7 +1623,7 @@ Partial Public Class GeneraXHTMLPicadasEF
 
                                     PicAsi.HorasIncumplimiento = Horainc.Hours.ToString.PadLeft(2, "0") & ":" & Horainc.Minutes.ToString.PadLeft(2, "0")
                                     If Horainc < HoraCero Then
-                                        PicAsi.HorasIncumplimiento = "-" & Horainc.Hours.ToString.PadLeft(2, "0") & ":" & Math.Abs(Horainc.Minutes).ToString.PadLeft(2, "0")
+                                        PicAsi.HorasIncumplimiento = "-" & Math.Abs(Horainc.Hours).ToString.PadLeft(2, "0") & ":" & Math.Abs(Horainc.Minutes).ToString.PadLeft(2, "0")
                                     End If
                                     If Horainc = HoraCero Then
                                         PicAsi.HorasIncumplimiento = ""

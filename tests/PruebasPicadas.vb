@@ -1,0 +1,147 @@
+''' <summary>
+''' GeneraXHTMLPicadasEF.Generar: the clock-in listing, the month's hours and the noncompliance
+''' list, over a schedule obliged 09:00-14:00 with 7 hours to work (see Datos.NuevaPersona).
+''' </summary>
+Public Class PruebasPicadas
+
+    <Fact>
+    Public Sub Generar_EscribeElListadoXHTMLYDevuelveLosTotales()
+        Dim bd = Conexion()
+        Dim Dep = NuevoDep("Administración")
+        Dim a = NuevaPersona(bd, Dep, "MUÑOZ")
+        Pica(a, #3/2/2037#, "08:00", "15:00")
+        Pica(a, #3/3/2037#, "08:10", "15:20")
+        bd.SaveChanges()
+
+        bd = Conexion()
+        Dim Fichero = Temporal(".xhtml")
+        Dim Listado = New GeneraXHTMLPicadasEF(Plantilla(bd, "LISTPICA")).Generar(bd, #3/2/2037#, #3/3/2037#, False, Carga(bd, a), Fichero, Background:=False)
+
+        Dim Doc = LeeXHTML(Fichero)
+        File.Delete(Fichero)
+        Assert.Equal("Listado de picadas del 02-Marzo-2037 al 3-Marzo-2037", Texto(Doc, "h1"))
+        Assert.Equal(Dep.DESCRIPCION, Texto(Doc, "h2"))
+        Assert.Equal(a.APELLIDOSNOMBRE & " (NIF " & a.NIF & ")", Texto(Doc, "h3"))
+        Assert.Equal("02/03/2037 MAÑANA Lunes", Texto(Doc, "th"))
+        Assert.Equal({">02/03/2037|08:00|08:00||||||||||",
+                      ">02/03/2037|15:00|15:00||07:00|07:00|||||||",
+                      ">03/03/2037|08:10|08:10||||||||||",
+                      ">03/03/2037|15:20|15:20||07:00|07:10|||00:10||||"}, FilasDatos(Doc))
+        Assert.Equal(">|14:00|14:10|0:00|0:00|0:10|0:00|0:00|0:00|0:00", FilaTotales(Doc))
+
+        Dim Per = Listado.ListaDepartamento.Single.LisPersonas.Single
+        Assert.Equal(Dep.DESCRIPCION, Listado.ListaDepartamento.Single.NombreDepartamento)
+        Assert.Equal(a.APELLIDOSNOMBRE, Per.ApellidosNombre)
+        Assert.Equal({"02/03/2037-MAÑANA", "03/03/2037-MAÑANA"}, Per.LisFechasTurnos.Select(Function(x) x.DesFechaTurno))
+        Assert.Equal({"", "07:00", "", "07:10"}, Per.LisFechasTurnos.SelectMany(Function(x) x.LisPicadasAsistencias).Select(Function(x) x.HorasTrabajadas))
+        Dim t = Per.TotalesPeriodo
+        Assert.Equal({"14:00", "14:10", "0:10", "0:00"}, {t.TotalHorasATrabajar, t.TotalHorasTrabajadas, t.TotalSaldo, t.TotalHorasIncumplimiento})
+        Assert.Equal(TimeSpan.FromHours(14).Ticks, Listado.HorasTraPeriodo)
+    End Sub
+
+    <Fact>
+    Public Sub Generar_SemanaConRetrasoAusenciaFestivoPicadaSueltaYPermiso()
+        Dim bd = Conexion()
+        Dim a = NuevaPersona(bd, NuevoDep())
+        bd.Add(New FIESTAS With {.FECHA = #3/3/2038#})
+        Pica(a, #3/1/2038#, "09:20", "15:00")
+        Pica(a, #3/4/2038#, "08:00")
+        Ausencia(a, NuevaIncidencia(bd, "PERMISO PRUEBA"), #3/5/2038#, #3/5/2038#, 3)
+        bd.SaveChanges()
+
+        bd = Conexion()
+        Dim Fichero = Temporal(".xhtml")
+        Dim Listado = New GeneraXHTMLPicadasEF(Plantilla(bd, "LISTPICA")).Generar(bd, #3/1/2038#, #3/7/2038#, False, Carga(bd, a), Fichero)
+
+        ' Monday late by 20 minutes, Tuesday absent, Wednesday a holiday, Thursday a lone punch,
+        ' Friday a leave; the holiday and the weekend have no rows.
+        Dim Doc = LeeXHTML(Fichero)
+        File.Delete(Fichero)
+        Assert.Equal({">01/03/2038|09:20|09:20|||||||-00:20|||",
+                      ">01/03/2038|15:00|15:00||07:00|05:40|||-01:20||||",
+                      "rojo>02/03/2038|||AUSENTE|07:00||||-07:00|-05:00|||",
+                      "rojo>04/03/2038|08:00|08:00|FALTA PICADAS|07:00||||-07:00||||",
+                      ">05/03/2038|||PERMISO PRUEBA|07:00|07:00|||||||"}, FilasDatos(Doc))
+        Assert.Equal("rojo>|28:00|12:40|0:00|0:00|-15:20|-5:20|0:00|0:00|0:00", FilaTotales(Doc))
+
+        Dim Per = Listado.ListaDepartamento.Single.LisPersonas.Single
+        Dim Filas = Per.LisFechasTurnos.Where(Function(x) x.LisPicadasAsistencias IsNot Nothing).SelectMany(Function(x) x.LisPicadasAsistencias)
+        Assert.Equal({" ||-00:20", " ||", "ROJO|AUSENTE EL: 02/03/2038|-05:00", "ROJO|FALTA PICADAS|", " |PERMISO PRUEBA|"},
+                     Filas.Select(Function(x) x.Color & "|" & x.Incidencia & "|" & x.HorasIncumplimiento))
+        Assert.Equal({"28:00", "12:40", "-15:20", "-5:20"}, {Per.TotalesPeriodo.TotalHorasATrabajar, Per.TotalesPeriodo.TotalHorasTrabajadas,
+                                                         Per.TotalesPeriodo.TotalSaldo, Per.TotalesPeriodo.TotalHorasIncumplimiento})
+    End Sub
+
+    <Fact>
+    Public Sub Generar_SinPersonasRehusaSinEnviarCorreo()
+        Dim bd = Conexion()
+        Dim Correos = bd.CORREOS.Count
+        Dim Fichero = Temporal(".xhtml")
+        Dim e = Assert.Throws(Of Exception)(Function() New GeneraXHTMLPicadasEF(Plantilla(bd, "LISTPICA")).Generar(bd, #3/1/2038#, #3/7/2038#, False, New List(Of PERSONAS), Fichero))
+        Assert.Equal("Antes debe seleccionar una persona", e.Message)
+        Assert.False(File.Exists(Fichero))
+        Assert.Equal(Correos, Conexion().CORREOS.Count)
+    End Sub
+
+    <Fact>
+    Public Sub Generar_ActualizoMesGuardaHORASMESYElSuperavitYRehusaRepetirlo()
+        Dim bd = Conexion()
+        Dim a = NuevaPersona(bd, NuevoDep(), FactorPersonal:=True)
+        ' 07:10 counts from 07:30 and 15:45 up to 15:30: 8 hours against 7.
+        Pica(a, #3/7/2039#, "07:10", "15:45")
+        Pica(a, #3/8/2039#, "08:00", "15:00")
+        bd.SaveChanges()
+
+        bd = Conexion()
+        Dim Fichero = Temporal(".xhtml")
+        Call New GeneraXHTMLPicadasEF(Plantilla(bd, "LISTPICA")).Generar(bd, #3/7/2039#, #3/8/2039#, True, Carga(bd, a), Fichero)
+
+        bd = Conexion()
+        Dim p = Carga(bd, a).Single
+        Dim m = p.HORASMES.Single
+        Assert.Equal("07/03/2039|08/03/2039|14:00:00|15:00:00|01:00:00|00:00:00|00:00:00|00:00:00",
+                     String.Join("|", m.FECHAINICIO.ToString("dd/MM/yyyy"), m.FECHAFIN.ToString("dd/MM/yyyy"), m.HORASJORNADAHABITUAL, m.HORASTRABAJADASJORNADAHABITUAL,
+                                 m.SALDOJORNADAHABITUAL, m.HORASTRABAJADASFUERAJORNADAHABITUALEXTX1, m.HORASCURSOS, m.SALDOHORASRECUPERABLES))
+        Dim x = p.HORASEXTRAS.Single
+        Assert.Equal("09/03/2039|01:00:00|1|Superávit mes de Marzo", String.Join("|", x.FECHA.ToString("dd/MM/yyyy"), x.HORASASUMAR, x.FACTOR, x.DESCRIPCION))
+
+        ' Again over the same dates: refused, a support e-mail queued and nothing more stored.
+        Dim Correos = bd.CORREOS.Count
+        Dim e = Assert.Throws(Of Exception)(Function() New GeneraXHTMLPicadasEF(Plantilla(bd, "LISTPICA")).Generar(bd, #3/7/2039#, #3/8/2039#, True, Carga(bd, a), Fichero))
+        File.Delete(Fichero)
+        Assert.Equal("Existe Horas Mes de " & a.APELLIDOSNOMBRE & "para las fechas elegidas, Elimine el registro Antes", e.Message)
+        bd = Conexion()
+        Assert.Equal(Correos + 1, bd.CORREOS.Count)
+        Dim Correo = bd.CORREOS.OrderBy(Function(c) c.IDCORREO).Last
+        Assert.Equal("Mensaje Automático. Error en En GeneraXHTMLPicadasEF", Correo.ASUNTO)
+        Assert.Contains(e.Message, Correo.CUERPO)
+        Assert.Single(Carga(bd, a).Single.HORASMES)
+        Assert.Single(Carga(bd, a).Single.HORASEXTRAS)
+    End Sub
+
+    <Fact>
+    Public Sub Generar_IncumplimientoListaSoloALosQueDebenHoras()
+        Dim bd = Conexion()
+        Dim Dep = NuevoDep()
+        Dim a = NuevaPersona(bd, Dep), b = NuevaPersona(bd, Dep), c = NuevaPersona(bd, Dep)
+        Pica(a, #3/5/2040#, "10:20", "15:00")
+        Pica(a, #3/6/2040#, "08:00", "15:00")
+        Pica(b, #3/5/2040#, "08:00", "15:00")
+        Pica(b, #3/6/2040#, "08:00", "15:00")
+        Pica(c, #3/5/2040#, "08:00", "15:00")
+        bd.SaveChanges()
+
+        bd = Conexion()
+        Dim Fichero = Temporal(".xls")
+        Dim Listado = New GeneraXHTMLPicadasEF(Plantilla(bd, "LISTPICA")).Generar(bd, #3/5/2040#, #3/6/2040#, False, Carga(bd, a, b, c), Fichero, Incumplimiento:=True)
+        Assert.Equal("-01:20", Listado.ListaDepartamento.Single.LisPersonas(0).LisFechasTurnos(0).LisPicadasAsistencias(0).HorasIncumplimiento)
+
+        Dim h = New HSSFWorkbook(New MemoryStream(File.ReadAllBytes(Fichero))).GetSheetAt(0)
+        File.Delete(Fichero)
+        Assert.Equal("INCUMPLIMIENTO ", h.SheetName)
+        Assert.Equal("INCUMPLIMIENTO DEL 05/03/2040 AL 06/03/2040", Valor(h, 0, 2))
+        Assert.Equal({a.APELLIDOSNOMBRE, "-1:20", c.APELLIDOSNOMBRE, "-5:00", ""},
+                     {Valor(h, 5, 0), Valor(h, 5, 1), Valor(h, 6, 0), Valor(h, 6, 1), Valor(h, 7, 0)})
+    End Sub
+
+End Class
