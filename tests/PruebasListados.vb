@@ -107,7 +107,6 @@ Public Class PruebasListados
         Dim Pdf = ListadosParlamento.ListadosParlamento.ObtienePDF(Plantilla(bd, "LISTASIS"), Lista, Parametros).ToArray
 
         Assert.Equal("%PDF", Text.Encoding.ASCII.GetString(Pdf, 0, 4))
-        If Not File.Exists("/usr/bin/pdftotext") Then Return
         Dim Fichero = Temporal(".pdf")
         File.WriteAllBytes(Fichero, Pdf)
         Dim Inicio As New Diagnostics.ProcessStartInfo("pdftotext", Fichero & " -") With {
