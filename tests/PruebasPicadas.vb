@@ -40,6 +40,29 @@ Public Class PruebasPicadas
     End Sub
 
     <Fact>
+    Public Sub Generar_TomaElHorarioConFechasQueCubreElDia()
+        Dim bd = Conexion()
+        Dim a = NuevaPersona(bd, NuevoDep())
+        Dim Comun = bd.ChangeTracker.Entries(Of EXCEPCIONESHORARIOS).Last.Entity
+        bd.Add(New EXCEPCIONESHORARIOS With {.IDHORARIO = Comun.IDHORARIO, .IDTURNO = 6, .FECHAINICIO = #3/6/2041#, .FECHAFIN = #3/6/2041#,
+            .HABITUALINICIOMAÑANA = Comun.HABITUALINICIOMAÑANA, .POSIBLEINICIOMAÑANA = Comun.POSIBLEINICIOMAÑANA,
+            .OBLIGADOINICIOMAÑANA = Comun.OBLIGADOINICIOMAÑANA, .OBLIGADOFINMAÑANA = TimeSpan.FromHours(13),
+            .HABITUALFINMAÑANA = Comun.HABITUALFINMAÑANA, .POSIBLEFINMAÑANA = Comun.POSIBLEFINMAÑANA, .HORASTRABAJOMAÑANA = TimeSpan.FromHours(5)})
+        Pica(a, #3/5/2041#, "08:00", "15:00")
+        Pica(a, #3/6/2041#, "08:00", "15:00")
+        bd.SaveChanges()
+
+        bd = Conexion()
+        Dim Fichero = Temporal(".xhtml")
+        Dim Listado = New GeneraXHTMLPicadasEF(Plantilla(bd, "LISTPICA")).Generar(bd, #3/5/2041#, #3/6/2041#, False, Carga(bd, a), Fichero)
+        File.Delete(Fichero)
+
+        ' 7 hours on the 5th from the schedule without dates, 5 on the 6th from the dated one.
+        Dim t = Listado.ListaDepartamento.Single.LisPersonas.Single.TotalesPeriodo
+        Assert.Equal({"12:00", "14:00", "2:00"}, {t.TotalHorasATrabajar, t.TotalHorasTrabajadas, t.TotalSaldo})
+    End Sub
+
+    <Fact>
     Public Sub Generar_SemanaConRetrasoAusenciaFestivoPicadaSueltaYPermiso()
         Dim bd = Conexion()
         Dim a = NuevaPersona(bd, NuevoDep())
