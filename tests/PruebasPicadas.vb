@@ -107,6 +107,23 @@ Public Class PruebasPicadas
     End Sub
 
     <Fact>
+    Public Sub Generar_PlantillaSinUnBloqueRehusaNombrandoloYEnviaCorreo()
+        Dim bd = Conexion()
+        Dim a = NuevaPersona(bd, NuevoDep())
+        Pica(a, #3/5/2041#, "08:00", "15:00")
+        bd.SaveChanges()
+
+        bd = Conexion()
+        Dim Texto = Text.Encoding.UTF8.GetString(Plantilla(bd, "LISTPICA").FICHEROS.FICHERO)
+        Texto = Texto.Remove(Texto.IndexOf("<!--BLOQUE DATOSTOT-->"), Texto.IndexOf("</body>") - Texto.IndexOf("<!--BLOQUE DATOSTOT-->"))
+        Dim SinTotales As New PLANTILLAS With {.FICHEROS = New FICHEROS With {.FICHERO = Text.Encoding.UTF8.GetBytes(Texto)}}
+        Dim Correos = Conexion().CORREOS.Count
+        Dim e = Assert.Throws(Of Exception)(Function() New GeneraXHTMLPicadasEF(SinTotales).Generar(bd, #3/5/2041#, #3/5/2041#, False, Carga(bd, a), Temporal(".xhtml")))
+        Assert.Contains("DATOSTOT", e.Message)
+        Assert.Equal(Correos + 1, Conexion().CORREOS.Count)
+    End Sub
+
+    <Fact>
     Public Sub Generar_ActualizoMesGuardaHORASMESYElSuperavitYRehusaRepetirlo()
         Dim bd = Conexion()
         Dim a = NuevaPersona(bd, NuevoDep(), FactorPersonal:=True)
