@@ -70,8 +70,8 @@ Partial Public Class GeneraXHTMLPicadasEF
 
                 FechaInicio = Fechainicioper
 
-                ' Only this block resets the accumulators and adds the headers. The day loop below
-                ' runs whether or not this test passes. With FECHABAJA Nothing, the first
+                ' This block resets the accumulators and adds the headers. A person who left
+                ' before the period is skipped. With FECHABAJA Nothing, the first
                 ' comparison yields Nothing and the non-short-circuit Or still gives True.
                 If Persona.FECHABAJA >= FechaInicio Or Persona.FECHABAJA Is Nothing = True Then
                     ' A person who joined mid-range starts at FECHAALTA. The header, the totals
@@ -161,6 +161,8 @@ Partial Public Class GeneraXHTMLPicadasEF
                     ListaFechaPIAS = New List(Of FechaTurno)
                     PersonaDepar.LisFechasTurnos = ListaFechaPIAS
 
+                Else
+                    Continue For
                 End If
 
                 Dim DifFechas As System.TimeSpan
@@ -186,11 +188,9 @@ Partial Public Class GeneraXHTMLPicadasEF
 
                     Inci = ""
 
-                    ' Schedule choice. When a dated HORARIOSPERSONAS row covers Fech, an
-                    ' open-ended row (FECHAFIN Nothing) starting on or before Fech is still
-                    ' preferred, then one starting after Fech. If there is no open-ended row,
-                    ' ExisteHorario ends False and the day is skipped. Horario is only ever taken
-                    ' from open-ended rows.
+                    ' Schedule choice. A dated HORARIOSPERSONAS row that covers Fech is taken
+                    ' before an open-ended row (FECHAFIN Nothing). Without a covering row the
+                    ' open-ended row is taken, and without one the day is skipped.
                     Dim ExisteHorario As Boolean = Persona.HORARIOSPERSONAS.Any(Function(x) x.FECHAFIN IsNot Nothing AndAlso x.FECHAFIN >= Fech AndAlso x.FECHAINICIO <= Fech)
 
                     If ExisteHorario = False Then
@@ -199,13 +199,12 @@ Partial Public Class GeneraXHTMLPicadasEF
                             Horario = Persona.HORARIOSPERSONAS.Where(Function(x) x.FECHAFIN Is Nothing).First
                         End If
                     Else
-                        ExisteHorario = Persona.HORARIOSPERSONAS.Any(Function(x) x.FECHAFIN Is Nothing AndAlso x.FECHAINICIO <= Fech)
+                        ExisteHorario = Persona.HORARIOSPERSONAS.Any(Function(x) (x.FECHAFIN Is Nothing OrElse x.FECHAFIN >= Fech) AndAlso x.FECHAINICIO <= Fech)
                         If ExisteHorario = True Then
 
-                            ' Every candidate here has FECHAFIN Nothing, so the descending order
-                            ' does not separate them and First returns the first one in collection
-                            ' order.
-                            Horario = Persona.HORARIOSPERSONAS.Where(Function(x) x.FECHAFIN Is Nothing AndAlso x.FECHAINICIO <= Fech).OrderByDescending(Function(x) x.FECHAFIN).First
+                            ' The descending order puts the dated rows before the open-ended ones
+                            ' (Nothing sorts first in ascending order).
+                            Horario = Persona.HORARIOSPERSONAS.Where(Function(x) (x.FECHAFIN Is Nothing OrElse x.FECHAFIN >= Fech) AndAlso x.FECHAINICIO <= Fech).OrderByDescending(Function(x) x.FECHAFIN).First
 
                         Else
                             ExisteHorario = Persona.HORARIOSPERSONAS.Any(Function(x) x.FECHAFIN Is Nothing AndAlso x.FECHAINICIO >= Fech)
@@ -611,6 +610,8 @@ Partial Public Class GeneraXHTMLPicadasEF
                                                 Cabefech(BloquesPlantilla, Fech, Persona.NIF)
 
                                                 PerFechaTurno = New FechaTurno
+                                                LisPicAsi = New List(Of PicadaAsistencia)
+                                                PerFechaTurno.LisPicadasAsistencias = LisPicAsi
                                                 ListaFechaPIAS.Add(PerFechaTurno)
                                                 PerFechaTurno.DesFechaTurno = Fech.Day.ToString.PadLeft(2, "0") & "/" & Fech.Month.ToString.PadLeft(2, "0") & "/" & Fech.Year.ToString & "-" & Turno
                                                 Datoshor(BloquesPlantilla, Persona.NIF, Fech)
@@ -685,7 +686,7 @@ Partial Public Class GeneraXHTMLPicadasEF
                                                 PicAsi.Saldo = Dif.Hours.ToString.PadLeft(2, "0") & ":" & Dif.Minutes.ToString.PadLeft(2, "0")
 
                                                 If Dif < HoraCero Then
-                                                    PicAsi.Saldo = "-" & Math.Abs(Dif.Hours).ToString.PadLeft(2, "0") & ":" & Dif.Minutes.ToString.PadLeft(2, "0")
+                                                    PicAsi.Saldo = "-" & Math.Abs(Dif.Hours).ToString.PadLeft(2, "0") & ":" & Math.Abs(Dif.Minutes).ToString.PadLeft(2, "0")
                                                 End If
 
                                                 If Dif = HoraCero Then
@@ -951,7 +952,7 @@ Partial Public Class GeneraXHTMLPicadasEF
                                             Dif = Htra - Horatra
                                         End If
 
-                                        Horatrat += Horatra : Htrat += Htra : Horabont += Horabongua : Horabonguat += Horabongua
+                                        Horatrat += Horatra : Htrat += Htra : Horabont += Horabon : Horabonguat += Horabongua
                                         Horainct += Horainc
                                         Dift += Dif
 
@@ -1394,7 +1395,7 @@ Partial Public Class GeneraXHTMLPicadasEF
 
                                                         Dim Hextras3 As Double = Math.Max(0, Double.Parse((Math.Min(Double.Parse(Horam(Pfinta).TotalMilliseconds), Double.Parse(Tramo2Fin.Value.TotalMilliseconds)) - Tramo2Inicio.Value.TotalMilliseconds) * Tramo2Factor))
 
-                                                        Horasextragua = TimeSpan.FromMilliseconds((Math.Min(Double.Parse(Horam(Pfinta).TotalMilliseconds), Double.Parse(Tramo1Fin.Value.TotalMilliseconds)) - Horam(Pinita).TotalMilliseconds) * Tramo1Factor +
+                                                        Horasextragua = TimeSpan.FromMilliseconds(Math.Max(0, Double.Parse((Math.Min(Double.Parse(Horam(Pfinta).TotalMilliseconds), Double.Parse(Tramo1Fin.Value.TotalMilliseconds)) - Horam(Pinita).TotalMilliseconds) * Tramo1Factor)) +
                                                             Math.Max(0, Double.Parse((Math.Min(Double.Parse(Horam(Pfinta).TotalMilliseconds), Double.Parse(Tramo2Fin.Value.TotalMilliseconds)) - Tramo2Inicio.Value.TotalMilliseconds) * Tramo2Factor)))
 
                                                         ' When neither bracket yields time and the last two

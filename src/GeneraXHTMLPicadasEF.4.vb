@@ -37,9 +37,9 @@ Partial Public Class GeneraXHTMLPicadasEF
             LParam = New List(Of ParametroXHTML)
             Dim p As New ParametroXHTML
             p.Codigo = "$001"
-            ' Only these twelve Spanish letters become entities. Every other character goes into
-            ' the XHTML unchanged.
-            p.Valor = Departamento.Replace("á", "&aacute;").Replace("Á", "&Aacute;").Replace(
+            ' Ampersands and angle brackets are escaped first, then these twelve Spanish letters
+            ' become entities. Every other character goes into the XHTML unchanged.
+            p.Valor = Departamento.Replace("&", "&amp;").Replace("<", "&lt;").Replace(">", "&gt;").Replace("á", "&aacute;").Replace("Á", "&Aacute;").Replace(
                         "é", "&eacute;").Replace("É", "&Eacute;").Replace("í", "&iacute;").Replace(
                         "Í", "&Iacute;").Replace("ó", "&oacute;").Replace("Ó", "&Oacute;").Replace("ú", "&uacute;").Replace(
                         "Ú", "&Uacute;").Replace("ñ", "&ntilde;").Replace("Ñ", "&Ntilde;")

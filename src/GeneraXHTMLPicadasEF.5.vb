@@ -10,16 +10,17 @@ Partial Public Class GeneraXHTMLPicadasEF
         Try
             Dim i As Integer = 0
             ' Incidents of type IGNORAR are dropped before counting, so i and Asistencias.Count
-            ' refer to the filtered list. If none remain, the block after the loop writes a row
-            ' from the values still held in the fields.
+            ' refer to the filtered list. If none remain, no row is written.
             Asistencias = Asistencias.Where(Function(x) x.INCIDENCIASCONTROLHORARIO.TIPOINCIDENCIA.DESCRIPCION <> "IGNORAR").ToList
+            If Asistencias.Count = 0 Then Exit Sub
             For Each cs In Asistencias
                 i = i + 1
+                Horainasis = HoraCero
                 If Turno.Contains("TARDE") Then
                     Horatra = HorarioFecha.HORASTRABAJOTARDE
                 End If
                 If Haypicadas = False Then
-                    Horatra = HorarioFecha.HORASTRABAJOMAÑANA
+                    If Turno.Contains("TARDE") = False Then Horatra = HorarioFecha.HORASTRABAJOMAÑANA
                     Hora = HoraCero
                     HOR = HoraCero
                 Else
@@ -29,7 +30,7 @@ Partial Public Class GeneraXHTMLPicadasEF
                     If (i > 1) Or (Pfinma And (Turno = "MAÑANA")) Or (Pfinta And (Turno = "TARDE")) Then
                         Horatra = HoraCero
                     Else
-                        Horatra = HorarioFecha.HORASTRABAJOMAÑANA
+                        If Turno.Contains("TARDE") = False Then Horatra = HorarioFecha.HORASTRABAJOMAÑANA
                         Hora = HoraCero
                         HOR = HoraCero
                         Maota = ""
@@ -112,6 +113,7 @@ Partial Public Class GeneraXHTMLPicadasEF
                     ' incident's required hours.
                     Horatra = HoraCero
                     Htrat = Htrat + Htra
+                    Horainasist = Horainasist + Horainasis
                     Cabefech(BloquesPlantilla, Fecha, Persona.NIF)
                     PerFechaTurno = New FechaTurno
                     LisPicAsi = New List(Of PicadaAsistencia)
@@ -153,7 +155,7 @@ Partial Public Class GeneraXHTMLPicadasEF
                     If Dif < HoraCero Then PicAsi.Saldo = "-" & Math.Abs(Dif.Hours).ToString.PadLeft(2, "0") & ":" & Math.Abs(Dif.Minutes).ToString.PadLeft(2, "0")
                     If Dif = HoraCero Then PicAsi.Saldo = ""
                     PicAsi.HorasRecuperables = Horainasis.Hours.ToString.PadLeft(2, "0") & ":" & Horainasis.Minutes.ToString.PadLeft(2, "0")
-                    If Horainasis < HoraCero Then PicAsi.HorasRecuperables = "-" & Math.Abs(Horainasis.Hours).ToString.PadLeft(2, "0") & ":" & Horainasis.Minutes.ToString.PadLeft(2, "0")
+                    If Horainasis < HoraCero Then PicAsi.HorasRecuperables = "-" & Math.Abs(Horainasis.Hours).ToString.PadLeft(2, "0") & ":" & Math.Abs(Horainasis.Minutes).ToString.PadLeft(2, "0")
                     If Horainasis = HoraCero Then PicAsi.HorasRecuperables = ""
                     PicAsi.HorasIncumplimiento = Horainc.Hours.ToString.PadLeft(2, "0") & ":" & Horainc.Minutes.ToString.PadLeft(2, "0")
                     If Horainc < HoraCero Then PicAsi.HorasIncumplimiento = "-" & Math.Abs(Horainc.Hours).ToString.PadLeft(2, "0") & ":" & Math.Abs(Horainc.Minutes).ToString.PadLeft(2, "0")
@@ -170,7 +172,7 @@ Partial Public Class GeneraXHTMLPicadasEF
             Dif = Htra - Horatra
             Htratat = Htratat + Htratar
             Htratacto = Htratacto + Htratarco
-            Horabont = Horabont + Horabongua
+            Horabont = Horabont + Horabon
             Horabonguat = Horabonguat + Horabongua
             Horainc = HoraCero
             Horainct = Horainct + Horainc
@@ -215,7 +217,7 @@ Partial Public Class GeneraXHTMLPicadasEF
             If Dif < HoraCero Then PicAsi.Saldo = "-" & Math.Abs(Dif.Hours).ToString.PadLeft(2, "0") & ":" & Math.Abs(Dif.Minutes).ToString.PadLeft(2, "0")
             If Dif = HoraCero Then PicAsi.Saldo = ""
             PicAsi.HorasRecuperables = Horainasis.Hours.ToString.PadLeft(2, "0") & ":" & Horainasis.Minutes.ToString.PadLeft(2, "0")
-            If Horainasis < HoraCero Then PicAsi.HorasRecuperables = "-" & Math.Abs(Horainasis.Hours).ToString.PadLeft(2, "0") & ":" & Horainasis.Minutes.ToString.PadLeft(2, "0")
+            If Horainasis < HoraCero Then PicAsi.HorasRecuperables = "-" & Math.Abs(Horainasis.Hours).ToString.PadLeft(2, "0") & ":" & Math.Abs(Horainasis.Minutes).ToString.PadLeft(2, "0")
             If Horainasis = HoraCero Then PicAsi.HorasRecuperables = ""
             PicAsi.HorasIncumplimiento = Horainc.Hours.ToString.PadLeft(2, "0") & ":" & Horainc.Minutes.ToString.PadLeft(2, "0")
             If Horainc < HoraCero Then PicAsi.HorasIncumplimiento = "-" & Math.Abs(Horainc.Hours).ToString.PadLeft(2, "0") & ":" & Math.Abs(Horainc.Minutes).ToString.PadLeft(2, "0")

@@ -40,10 +40,12 @@ Partial Public Class GeneraXHTMLPicadasEF
             Dim c As New CORREOS() With
             {.ASUNTO = Asunto, .CUERPO = Cuerpo, .DESTINATARIO = Destinatario, .DIRECCIONRESPUESTA = cuenta.REMITENTE,
             .FECHACREACION = Utilidades.AhoraOracle(bd), .IDCUENTA = cuenta.IDCUENTA, .REMITENTE = cuenta.REMITENTE}
-            ' SaveChanges commits every pending change in this context, not only the new e-mail
-            ' row.
-            bd.CORREOS.AddObject(c)
-            bd.SaveChanges()
+            ' The e-mail is saved through a context of its own, so the caller's pending changes
+            ' are neither committed with it nor make its save fail.
+            Using bdCorreo = Utilidades.NuevaConexion(Utilidades.ObtieneCBD(), NivelLogs.Debug)
+                bdCorreo.CORREOS.AddObject(c)
+                bdCorreo.SaveChanges()
+            End Using
         Catch ex As Exception
             System.Diagnostics.Debug.Write(ex.Message)
             Throw

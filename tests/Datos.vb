@@ -24,12 +24,12 @@ Module Datos
 
     ''' <summary>
     ''' A person of the department with a morning schedule of their own: habitual 08:00-15:00,
-    ''' possible 07:30-15:30, obliged 09:00-14:00, 7 hours.
+    ''' possible 07:30-15:30, obliged 09:00-14:00, 7 hours (5 in the afternoon, Turno 7).
     ''' </summary>
     Function NuevaPersona(bd As parlamentoEntities, Dep As DEPARTAMENTOS, Optional Nombre As String = "PRUEBA",
-                          Optional FactorPersonal As Boolean = False) As PERSONAS
+                          Optional FactorPersonal As Boolean = False, Optional Turno As Integer = 6) As PERSONAS
         Contador += 1
-        bd.Add(New EXCEPCIONESHORARIOS With {.IDHORARIO = Contador, .IDTURNO = 6, .DESCRIPCION = "PRUEBA",
+        bd.Add(New EXCEPCIONESHORARIOS With {.IDHORARIO = Contador, .IDTURNO = Turno, .DESCRIPCION = "PRUEBA", .HORASTRABAJOTARDE = TimeSpan.FromHours(5),
             .HABITUALINICIOMAÑANA = TimeSpan.FromHours(8), .POSIBLEINICIOMAÑANA = New TimeSpan(7, 30, 0),
             .OBLIGADOINICIOMAÑANA = TimeSpan.FromHours(9), .OBLIGADOFINMAÑANA = TimeSpan.FromHours(14),
             .HABITUALFINMAÑANA = TimeSpan.FromHours(15), .POSIBLEFINMAÑANA = New TimeSpan(15, 30, 0),
@@ -37,17 +37,17 @@ Module Datos
         Dim m As String = Marca()
         Dim p As New PERSONAS With {.NIF = m, .APELLIDOSNOMBRE = Nombre & " " & m, .DEPARTAMENTO = Dep, .IDREGIMEN = 8,
                                     .LISTABLEPARAELHORARIO = True}
-        p.HORARIOSPERSONAS.Add(New HORARIOSPERSONAS With {.IDHORARIO = Contador, .IDTURNO = 6, .FECHAINICIO = #1/1/2000#,
+        p.HORARIOSPERSONAS.Add(New HORARIOSPERSONAS With {.IDHORARIO = Contador, .IDTURNO = Turno, .FECHAINICIO = #1/1/2000#,
                                                           .APLICAFACTPERSONHAB = FactorPersonal})
         bd.Add(p)
         Return p
     End Function
 
-    ''' <summary>An incidence of kind NORMAL; its type is INASISTENCIA unless told.</summary>
+    ''' <summary>An incidence of kind NORMAL (Clase) and type INASISTENCIA (Tipo) unless told.</summary>
     Function NuevaIncidencia(bd As parlamentoEntities, Descripcion As String, Optional Web As String = Nothing,
-                             Optional Tipo As Integer = 2) As INCIDENCIASCONTROLHORARIO
+                             Optional Tipo As Integer = 2, Optional Clase As Integer = 1) As INCIDENCIASCONTROLHORARIO
         Dim i As New INCIDENCIASCONTROLHORARIO With {.CODIGO = "PR" & Marca(), .DESCRIPCION = Descripcion, .DESCRIPCIONWEB = Web,
-                                                     .IDENUMERACION = 1, .IDTIPOINCIDENCIA = Tipo}
+                                                     .IDENUMERACION = Clase, .IDTIPOINCIDENCIA = Tipo}
         bd.Add(i)
         Return i
     End Function

@@ -42,8 +42,13 @@ Public Class PruebasPicadas
     <Fact>
     Public Sub Generar_TomaElHorarioConFechasQueCubreElDia()
         Dim bd = Conexion()
-        Dim a = NuevaPersona(bd, NuevoDep())
+        Dim Dep = NuevoDep()
+        Dim a = NuevaPersona(bd, Dep)
         Dim Comun = bd.ChangeTracker.Entries(Of EXCEPCIONESHORARIOS).Last.Entity
+        ' b's only schedule row ends after the period: 7 hours a day.
+        Dim b = NuevaPersona(bd, Dep)
+        b.HORARIOSPERSONAS.Single.FECHAFIN = #12/31/2041#
+        Pica(b, #3/5/2041#, "08:00", "15:00")
         bd.Add(New EXCEPCIONESHORARIOS With {.IDHORARIO = Comun.IDHORARIO, .IDTURNO = 6, .FECHAINICIO = #3/6/2041#, .FECHAFIN = #3/6/2041#,
             .HABITUALINICIOMAÑANA = Comun.HABITUALINICIOMAÑANA, .POSIBLEINICIOMAÑANA = Comun.POSIBLEINICIOMAÑANA,
             .OBLIGADOINICIOMAÑANA = Comun.OBLIGADOINICIOMAÑANA, .OBLIGADOFINMAÑANA = TimeSpan.FromHours(13),
@@ -54,12 +59,14 @@ Public Class PruebasPicadas
 
         bd = Conexion()
         Dim Fichero = Temporal(".xhtml")
-        Dim Listado = New GeneraXHTMLPicadasEF(Plantilla(bd, "LISTPICA")).Generar(bd, #3/5/2041#, #3/6/2041#, False, Carga(bd, a), Fichero)
+        Dim Listado = New GeneraXHTMLPicadasEF(Plantilla(bd, "LISTPICA")).Generar(bd, #3/5/2041#, #3/6/2041#, False, Carga(bd, a, b), Fichero)
         File.Delete(Fichero)
 
         ' 7 hours on the 5th from the schedule without dates, 5 on the 6th from the dated one.
-        Dim t = Listado.ListaDepartamento.Single.LisPersonas.Single.TotalesPeriodo
+        Dim t = Listado.ListaDepartamento.Single.LisPersonas(0).TotalesPeriodo
         Assert.Equal({"12:00", "14:00", "2:00"}, {t.TotalHorasATrabajar, t.TotalHorasTrabajadas, t.TotalSaldo})
+        t = Listado.ListaDepartamento.Single.LisPersonas(1).TotalesPeriodo
+        Assert.Equal({"14:00", "7:00"}, {t.TotalHorasATrabajar, t.TotalHorasTrabajadas})
     End Sub
 
     <Fact>
@@ -126,10 +133,12 @@ Public Class PruebasPicadas
     <Fact>
     Public Sub Generar_ActualizoMesGuardaHORASMESYElSuperavitYRehusaRepetirlo()
         Dim bd = Conexion()
-        Dim a = NuevaPersona(bd, NuevoDep(), FactorPersonal:=True)
+        Dim Dep = NuevoDep()
+        Dim a = NuevaPersona(bd, Dep, FactorPersonal:=True), b = NuevaPersona(bd, Dep)
         ' 07:10 counts from 07:30 and 15:45 up to 15:30: 8 hours against 7.
         Pica(a, #3/7/2039#, "07:10", "15:45")
         Pica(a, #3/8/2039#, "08:00", "15:00")
+        Pica(b, #3/7/2039#, "08:00", "15:00")
         bd.SaveChanges()
 
         bd = Conexion()
@@ -145,9 +154,10 @@ Public Class PruebasPicadas
         Dim x = p.HORASEXTRAS.Single
         Assert.Equal("09/03/2039|01:00:00|1|Superávit mes de Marzo", String.Join("|", x.FECHA.ToString("dd/MM/yyyy"), x.HORASASUMAR, x.FACTOR, x.DESCRIPCION))
 
-        ' Again over the same dates: refused, a support e-mail queued and nothing more stored.
+        ' Again over the same dates, b first: refused, a support e-mail queued and nothing more
+        ' stored, not even b's month.
         Dim Correos = bd.CORREOS.Count
-        Dim e = Assert.Throws(Of Exception)(Function() New GeneraXHTMLPicadasEF(Plantilla(bd, "LISTPICA")).Generar(bd, #3/7/2039#, #3/8/2039#, True, Carga(bd, a), Fichero))
+        Dim e = Assert.Throws(Of Exception)(Function() New GeneraXHTMLPicadasEF(Plantilla(bd, "LISTPICA")).Generar(bd, #3/7/2039#, #3/8/2039#, True, Carga(bd, b, a), Fichero))
         File.Delete(Fichero)
         Assert.Equal("Existe Horas Mes de " & a.APELLIDOSNOMBRE & "para las fechas elegidas, Elimine el registro Antes", e.Message)
         bd = Conexion()
@@ -157,6 +167,108 @@ Public Class PruebasPicadas
         Assert.Contains(e.Message, Correo.CUERPO)
         Assert.Single(Carga(bd, a).Single.HORASMES)
         Assert.Single(Carga(bd, a).Single.HORASEXTRAS)
+        Assert.Empty(Carga(bd, b).Single.HORASMES)
+    End Sub
+
+    <Fact>
+    Public Sub Generar_AusenciaSinPicadasDeMañanaVaEnElGrupoDeSuFecha()
+        Dim bd = Conexion()
+        Dim a = NuevaPersona(bd, NuevoDep())
+        Pica(a, #3/3/2042#, "08:00", "15:00")
+        Pica(a, #3/4/2042#, "16:00", "18:00")
+        Ausencia(a, NuevaIncidencia(bd, "PERMISO TARDE"), #3/4/2042#, #3/4/2042#, 3)
+        bd.SaveChanges()
+
+        bd = Conexion()
+        Dim Fichero = Temporal(".xhtml")
+        Dim Listado = New GeneraXHTMLPicadasEF(Plantilla(bd, "LISTPICA")).Generar(bd, #3/3/2042#, #3/4/2042#, False, Carga(bd, a), Fichero)
+        File.Delete(Fichero)
+
+        Dim Grupos = Listado.ListaDepartamento.Single.LisPersonas.Single.LisFechasTurnos.Where(Function(x) x.LisPicadasAsistencias IsNot Nothing)
+        Assert.Equal({"03/03/2042-MAÑANA:|", "04/03/2042-MAÑANA:AUSENTE EL: 04/03/2042", "04/03/2042-MAÑANA:|", "04/03/2042:PERMISO TARDE"},
+                     Grupos.Select(Function(g) g.DesFechaTurno & ":" & String.Join("|", g.LisPicadasAsistencias.Select(Function(x) x.Incidencia))))
+        Assert.All(Grupos, Sub(g) Assert.All(g.LisPicadasAsistencias, Sub(x) Assert.StartsWith(x.Fecha, g.DesFechaTurno)))
+    End Sub
+
+    <Fact>
+    Public Sub Generar_PersonaDeBajaAntesDelPeriodoNoSeListaNiSeSuma()
+        Dim bd = Conexion()
+        Dim Dep = NuevoDep()
+        Dim a = NuevaPersona(bd, Dep), b = NuevaPersona(bd, Dep)
+        b.FECHABAJA = #2/1/2042#
+        Pica(a, #3/3/2042#, "08:00", "15:00")
+        Pica(b, #3/3/2042#, "08:00", "16:00")
+        bd.SaveChanges()
+
+        bd = Conexion()
+        Dim Fichero = Temporal(".xhtml")
+        Dim Listado = New GeneraXHTMLPicadasEF(Plantilla(bd, "LISTPICA")).Generar(bd, #3/3/2042#, #3/3/2042#, False, Carga(bd, a, b), Fichero)
+        Dim Doc = LeeXHTML(Fichero)
+        File.Delete(Fichero)
+
+        Assert.Equal({">03/03/2042|08:00|08:00||||||||||", ">03/03/2042|15:00|15:00||07:00|07:00|||||||"}, FilasDatos(Doc))
+        Dim Per = Listado.ListaDepartamento.Single.LisPersonas.Single
+        Assert.Equal(a.APELLIDOSNOMBRE, Per.ApellidosNombre)
+        Assert.Equal({"7:00", "7:00", "0:00"}, {Per.TotalesPeriodo.TotalHorasATrabajar, Per.TotalesPeriodo.TotalHorasTrabajadas, Per.TotalesPeriodo.TotalSaldo})
+    End Sub
+
+    <Fact>
+    Public Sub Generar_AusenciasSinPicadasRecuperablesTurnoDeTardeEIgnoradas()
+        Dim bd = Conexion()
+        Dim Dep = NuevoDep()
+        Dim a = NuevaPersona(bd, Dep), b = NuevaPersona(bd, Dep, Turno:=7)
+        ' a: 2:30 and 1:15 to recover and a leave on the first day; b, on the afternoon turn of 5
+        ' hours: a leave and an incidence of the IGNORAR type.
+        Dim Falta = NuevaIncidencia(bd, "FALTA PRUEBA", Clase:=2), Permiso = NuevaIncidencia(bd, "PERMISO PRUEBA")
+        Ausencia(a, Falta, #3/3/2043#, #3/3/2043#, 3).HORASTRABAJADASMAÑANA_D = -New TimeSpan(2, 30, 0).Ticks
+        Ausencia(a, Permiso, #3/3/2043#, #3/3/2043#, 3)
+        Ausencia(a, Falta, #3/4/2043#, #3/4/2043#, 3).HORASTRABAJADASMAÑANA_D = -New TimeSpan(1, 15, 0).Ticks
+        Ausencia(b, Permiso, #3/3/2043#, #3/3/2043#, 3)
+        Ausencia(b, NuevaIncidencia(bd, "IGNORADA PRUEBA", Tipo:=5), #3/4/2043#, #3/4/2043#, 3)
+        bd.SaveChanges()
+
+        bd = Conexion()
+        Dim Fichero = Temporal(".xhtml")
+        Dim Listado = New GeneraXHTMLPicadasEF(Plantilla(bd, "LISTPICA")).Generar(bd, #3/3/2043#, #3/4/2043#, False, Carga(bd, a, b), Fichero)
+        File.Delete(Fichero)
+
+        Dim Pers = Listado.ListaDepartamento.Single.LisPersonas
+        Dim Filas = Function(p As PersonaCH) p.LisFechasTurnos.Where(Function(x) x.LisPicadasAsistencias IsNot Nothing).SelectMany(Function(x) x.LisPicadasAsistencias)
+        Assert.Equal({"03/03/2043|FALTA PRUEBA|-02:30", "03/03/2043|PERMISO PRUEBA|", "04/03/2043|FALTA PRUEBA|-01:15"},
+                     Filas(Pers(0)).Select(Function(x) x.Fecha & "|" & x.Incidencia & "|" & x.HorasRecuperables))
+        Assert.Equal("-3:45", Pers(0).TotalesPeriodo.TotalHorasRecuperables)
+        Assert.Equal({"03/03/2043|PERMISO PRUEBA|05:00"}, Filas(Pers(1)).Select(Function(x) x.Fecha & "|" & x.Incidencia & "|" & x.HorasATrabajar))
+        Assert.Equal("5:00", Pers(1).TotalesPeriodo.TotalHorasATrabajar)
+    End Sub
+
+    <Fact>
+    Public Sub Generar_HorasExtraEnFestivoYPorTramos()
+        Dim bd = Conexion()
+        Dim Dep = NuevoDep()
+        ' a is absent on Friday and works a Saturday at factor 1.5, to compensate; b stays from 20:30 to 21:30 with
+        ' brackets 17:00-20:00 at 1.5 and 20:00-23:00 at 2.
+        Dim a = NuevaPersona(bd, Dep), b = NuevaPersona(bd, Dep)
+        a.HORARIOSPERSONAS.Single.FACTORVIESABDOM = 1.5D
+        a.HORARIOSPERSONAS.Single.HORAEXTRACOMPENSAMES = True
+        Dim h = bd.ChangeTracker.Entries(Of EXCEPCIONESHORARIOS).Last.Entity
+        h.TRAMO1INICIO = TimeSpan.FromHours(17) : h.TRAMO1FIN = TimeSpan.FromHours(20) : h.TRAMO1FACTOR = 1.5D
+        h.TRAMO2INICIO = TimeSpan.FromHours(20) : h.TRAMO2FIN = TimeSpan.FromHours(23) : h.TRAMO2FACTOR = 2D
+        Dim Extra = NuevaIncidencia(bd, "PICADA HORA EXTRA")
+        Pica(a, #3/7/2043#, "08:00", "13:00")
+        Pica(b, #3/6/2043#, "08:00", "15:00")
+        bd.SaveChanges()
+        b.PICADAS.Add(New PICADAS With {.HORA = #3/6/2043 20:30#, .IDINCIDENCIA = Extra.IDINCIDENCIA})
+        b.PICADAS.Add(New PICADAS With {.HORA = #3/6/2043 21:30#, .IDINCIDENCIA = Extra.IDINCIDENCIA})
+        bd.SaveChanges()
+
+        bd = Conexion()
+        Dim Fichero = Temporal(".xhtml")
+        Dim Listado = New GeneraXHTMLPicadasEF(Plantilla(bd, "LISTPICA")).Generar(bd, #3/6/2043#, #3/7/2043#, False, Carga(bd, a, b), Fichero)
+        File.Delete(Fichero)
+
+        Dim Pers = Listado.ListaDepartamento.Single.LisPersonas
+        Assert.Equal({"7:30", "0:00", "0:30"}, {Pers(0).TotalesPeriodo.TotalHorasExtraACompensar, Pers(0).TotalesPeriodo.TotalHorasExtraAguardar, Pers(0).TotalesPeriodo.TotalSaldo})
+        Assert.Equal({"0:00", "3:00"}, {Pers(1).TotalesPeriodo.TotalHorasExtraACompensar, Pers(1).TotalesPeriodo.TotalHorasExtraAguardar})
     End Sub
 
     <Fact>
