@@ -1395,8 +1395,7 @@ Partial Public Class GeneraXHTMLPicadasEF
 
                                                         Dim Hextras3 As Double = Math.Max(0, Double.Parse((Math.Min(Double.Parse(Horam(Pfinta).TotalMilliseconds), Double.Parse(Tramo2Fin.Value.TotalMilliseconds)) - Tramo2Inicio.Value.TotalMilliseconds) * Tramo2Factor))
 
-                                                        Horasextragua = TimeSpan.FromMilliseconds(Math.Max(0, Double.Parse((Math.Min(Double.Parse(Horam(Pfinta).TotalMilliseconds), Double.Parse(Tramo1Fin.Value.TotalMilliseconds)) - Horam(Pinita).TotalMilliseconds) * Tramo1Factor)) +
-                                                            Math.Max(0, Double.Parse((Math.Min(Double.Parse(Horam(Pfinta).TotalMilliseconds), Double.Parse(Tramo2Fin.Value.TotalMilliseconds)) - Tramo2Inicio.Value.TotalMilliseconds) * Tramo2Factor)))
+                                                        Horasextragua = TimeSpan.FromMilliseconds(Hextras2 + Hextras3)
 
                                                         ' When neither bracket yields time and the last two
                                                         ' picadas are extra-hour ones, the plain time

@@ -41,9 +41,9 @@ Partial Public Class GeneraXHTMLPicadasEF
             {.ASUNTO = Asunto, .CUERPO = Cuerpo, .DESTINATARIO = Destinatario, .DIRECCIONRESPUESTA = cuenta.REMITENTE,
             .FECHACREACION = Utilidades.AhoraOracle(bd), .IDCUENTA = cuenta.IDCUENTA, .REMITENTE = cuenta.REMITENTE}
             ' The e-mail is saved through a context of its own, so the caller's pending changes
-            ' are neither committed with it nor make its save fail.
+            ' are neither committed with it nor make its save fail. Add does not load its tables.
             Using bdCorreo = Utilidades.NuevaConexion(Utilidades.ObtieneCBD(), NivelLogs.Debug)
-                bdCorreo.CORREOS.AddObject(c)
+                bdCorreo.Add(c)
                 bdCorreo.SaveChanges()
             End Using
         Catch ex As Exception
