@@ -101,7 +101,6 @@ Partial Public Class GeneraXHTMLPicadasEF
     ''' </summary>
     Private Sub Datoshor(ByVal BloquesPlantilla As List(Of BloquesXHTML), ByVal Nif As String, ByVal Fecha As Date)
         Try
-            Dim Cero As TimeSpan = TimeSpan.Parse("00:00:00")
             Dim LParam As New List(Of ParametroXHTML)
             Dim p As ParametroXHTML
             Dim ValorHor As String = ""
@@ -122,11 +121,11 @@ Partial Public Class GeneraXHTMLPicadasEF
                                                                                                "0")
             ' For a negative TimeSpan, both components are negative: -1:30 gives Hours -1 and
             ' Minutes -30. Math.Abs on each gives "-01:30".
-            If HOR < Cero Then
+            If HOR < HoraCero Then
                 ValorHor = "-" & Math.Abs(HOR.Hours).ToString.PadLeft(2, "0") & ":" & Math.Abs(
                     HOR.Minutes).ToString.PadLeft(2, "0")
             End If
-            If HOR = Cero Then
+            If HOR = HoraCero Then
                 ValorHor = ""
             End If
             p.Codigo = "$002"
@@ -136,11 +135,11 @@ Partial Public Class GeneraXHTMLPicadasEF
             p.Codigo = "$003"
             ValorHor = Hora.Hours.ToString.PadLeft(2, "0") & ":" & Hora.Minutes.ToString.PadLeft(2,
                                                                                                 "0")
-            If Hora < Cero Then
+            If Hora < HoraCero Then
                 ValorHor = "-" & Math.Abs(Hora.Hours).ToString.PadLeft(2, "0") & ":" & Math.Abs(
                     Hora.Minutes).ToString.PadLeft(2, "0")
             End If
-            If Hora = Cero Then
+            If Hora = HoraCero Then
                 ValorHor = ""
             End If
             p.Valor = ValorHor
@@ -159,11 +158,11 @@ Partial Public Class GeneraXHTMLPicadasEF
             p.Codigo = "$005"
             ValorHor = Horatra.Hours.ToString.PadLeft(2, "0") & ":" & Horatra.Minutes.ToString.PadLeft(
                 2, "0")
-            If Horatra < Cero Then
+            If Horatra < HoraCero Then
                 ValorHor = "-" & Math.Abs(Horatra.Hours).ToString.PadLeft(2, "0") & ":" & Math.Abs(
                     Horatra.Minutes).ToString.PadLeft(2, "0")
             End If
-            If Horatra = Cero Then
+            If Horatra = HoraCero Then
                 ValorHor = ""
             End If
             p.Valor = ValorHor
@@ -172,11 +171,11 @@ Partial Public Class GeneraXHTMLPicadasEF
             p.Codigo = "$006"
             ValorHor = Htra.Hours.ToString.PadLeft(2, "0") & ":" & Htra.Minutes.ToString.PadLeft(
                 2, "0")
-            If Htra < Cero Then
+            If Htra < HoraCero Then
                 ValorHor = "-" & Math.Abs(Htra.Hours).ToString.PadLeft(2, "0") & ":" &
                     Math.Abs(Htra.Minutes).ToString.PadLeft(2, "0")
             End If
-            If Htra = Cero Then
+            If Htra = HoraCero Then
                 ValorHor = ""
             End If
             p.Valor = ValorHor
@@ -185,7 +184,7 @@ Partial Public Class GeneraXHTMLPicadasEF
             p.Codigo = "$007"
             ValorHor = Horabon.Hours.ToString.PadLeft(2, "0") & ":" & Horabon.Minutes.ToString.PadLeft(
                 2, "0")
-            If Horabon = Cero Then
+            If Horabon = HoraCero Then
                 ValorHor = ""
             End If
             p.Valor = ValorHor
@@ -194,7 +193,7 @@ Partial Public Class GeneraXHTMLPicadasEF
             p.Codigo = "$008"
             ValorHor = Horabongua.Hours.ToString.PadLeft(2, "0") & ":" & Horabongua.Minutes.ToString.PadLeft(
                 2, "0")
-            If Horabongua = Cero Then
+            If Horabongua = HoraCero Then
                 ValorHor = ""
             End If
             p.Valor = ValorHor
@@ -203,11 +202,11 @@ Partial Public Class GeneraXHTMLPicadasEF
             p.Codigo = "$014"
             ValorHor = Horainasis.Hours.ToString.PadLeft(2, "0") & ":" & Horainasis.Minutes.ToString.PadLeft(
                 2, "0")
-            If Horainasis < Cero Then
+            If Horainasis < HoraCero Then
                 ValorHor = "-" & Math.Abs(Horainasis.Hours).ToString.PadLeft(2, "0") & ":" & Math.Abs(
                     Horainasis.Minutes).ToString.PadLeft(2, "0")
             End If
-            If Horainasis = Cero Then
+            If Horainasis = HoraCero Then
                 ValorHor = ""
             End If
             p.Valor = ValorHor
@@ -216,14 +215,14 @@ Partial Public Class GeneraXHTMLPicadasEF
             p.Codigo = "$101"
             p.Valor = ""
             ' Cells $101 and $102 are flagged "verde" only when the bonus is strictly positive.
-            If Horabon > Cero Then
+            If Horabon > HoraCero Then
                 p.Valor = "verde"
             End If
             LParam.Add(p)
             p = New ParametroXHTML
             p.Codigo = "$102"
             p.Valor = ""
-            If Horabongua > Cero Then
+            If Horabongua > HoraCero Then
                 p.Valor = "verde"
             End If
             LParam.Add(p)
@@ -231,14 +230,14 @@ Partial Public Class GeneraXHTMLPicadasEF
             p.Codigo = "$009"
             ValorHor = Dif.Hours.ToString.PadLeft(2, "0") & ":" & Dif.Minutes.ToString.PadLeft(
                 2, "0")
-            If Dif < Cero Then
+            If Dif < HoraCero Then
                 ' Negating the ticks gives the same result as Math.Abs on each component: -2:05
                 ' becomes 2:05 and prints as "-02:05".
                 Dim TS As TimeSpan = New TimeSpan(Dif.Ticks * -1)
                 ValorHor = "-" & Math.Abs(TS.Hours).ToString.PadLeft(2, "0") & ":" & Math.Abs(
                     TS.Minutes).ToString.PadLeft(2, "0")
             End If
-            If Dif = Cero Then
+            If Dif = HoraCero Then
                 ValorHor = ""
             End If
             p.Valor = ValorHor
@@ -247,11 +246,11 @@ Partial Public Class GeneraXHTMLPicadasEF
             p.Codigo = "$010"
             ValorHor = Horainc.Hours.ToString.PadLeft(2, "0") & ":" & Horainc.Minutes.ToString.PadLeft(
                 2, "0")
-            If Horainc < Cero Then
+            If Horainc < HoraCero Then
                 ValorHor = "-" & Math.Abs(Horainc.Hours).ToString.PadLeft(2, "0") & ":" &
                     Math.Abs(Horainc.Minutes).ToString.PadLeft(2, "0")
             End If
-            If Horainc = Cero Then
+            If Horainc = HoraCero Then
                 ValorHor = ""
             End If
             p.Valor = ValorHor
@@ -260,11 +259,11 @@ Partial Public Class GeneraXHTMLPicadasEF
             p.Codigo = "$011"
             ValorHor = Htratar.Hours.ToString.PadLeft(2, "0") & ":" & Htratar.Minutes.ToString.PadLeft(
                 2, "0")
-            If Htratar < Cero Then
+            If Htratar < HoraCero Then
                 ValorHor = "-" & Math.Abs(Htratar.Hours).ToString.PadLeft(2, "0") & ":" & Math.Abs(
                     Htratar.Minutes).ToString.PadLeft(2, "0")
             End If
-            If Htratar = Cero Then
+            If Htratar = HoraCero Then
                 ValorHor = ""
             End If
             p.Valor = ValorHor
@@ -277,7 +276,7 @@ Partial Public Class GeneraXHTMLPicadasEF
             p.Codigo = "$013"
             ValorHor = Horascurso.Hours.ToString.PadLeft(2, "0") & ":" & Horascurso.Minutes.ToString.PadLeft(
                 2, "0")
-            If Horascurso = Cero Then
+            If Horascurso = HoraCero Then
                 ValorHor = ""
             End If
             p.Valor = ValorHor
@@ -285,7 +284,7 @@ Partial Public Class GeneraXHTMLPicadasEF
             p = New ParametroXHTML
             p.Codigo = "$100"
             p.Valor = ""
-            If Horabon > Cero Then
+            If Horabon > HoraCero Then
                 p.Valor = "rojo"
             End If
             LParam.Add(p)
@@ -299,12 +298,12 @@ Partial Public Class GeneraXHTMLPicadasEF
             ' -7:30 and Htratar 0 give "AUSENTE", unless the incident is one of the two excluded
             ' texts. The comparison uses the raw Inci text, not the entity-escaped value stored in
             ' $004.
-            If -Horatra = Dif And Horatra <> Cero And Htratar = Cero And
+            If -Horatra = Dif And Horatra <> HoraCero And Htratar = HoraCero And
                 Not Inci.Trim = "AUSENCIA POR ACUMULACIÓN HORARIA" And Not Inci.Trim = "HORAS RECUPERABLES INASISTENCIA" Then
                 ' This overwrites any incident text already placed in $004. First cannot fail,
                 ' because $004 and $100 are always added above.
                 LParam.Where(Function(x) x.Codigo = "$004").First.Valor = "AUSENTE"
-                If Hora <> Cero Then
+                If Hora <> HoraCero Then
                     ' Some hours were recorded, so the day counts as missing clock-ins rather than
                     ' a plain absence.
                     LParam.Where(Function(x) x.Codigo = "$004").First.Valor = "FALTA PICADAS"

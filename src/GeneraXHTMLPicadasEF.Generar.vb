@@ -1238,7 +1238,7 @@ Partial Public Class GeneraXHTMLPicadasEF
                                                     End If
                                                 Else
                                                     If Htratar.Minutes > 14 Then
-                                                        Htratar = TimeSpan.Parse((Integer.Parse(Htratar.Hours) + 1).ToString.PadLeft(2, "0") & ":00:00")
+                                                        Htratar = TimeSpan.Parse((Htratar.Hours + 1).ToString.PadLeft(2, "0") & ":00:00")
                                                     End If
 
                                                     Horasextracom = TimeSpan.FromMilliseconds(Htratar.TotalMilliseconds * 2)
@@ -1338,9 +1338,9 @@ Partial Public Class GeneraXHTMLPicadasEF
                                                                 Hextras1 = Math.Max(0, (Horarios.POSIBLEINICIOTARDE.Value.TotalMilliseconds - Horam(Pinita).TotalMilliseconds) * 2)
                                                             End If
 
-                                                            Dim Hextras2 As Double = Math.Max(0, Double.Parse((Math.Min(Double.Parse(Horam(Pfinta).TotalMilliseconds), Double.Parse(Tramo1Fin.Value.TotalMilliseconds)) - Tramo1Inicio.Value.TotalMilliseconds) * Tramo1Factor))
+                                                            Dim Hextras2 As Double = Math.Max(0, CDbl((Math.Min(Horam(Pfinta).TotalMilliseconds, Tramo1Fin.Value.TotalMilliseconds) - Tramo1Inicio.Value.TotalMilliseconds) * Tramo1Factor))
 
-                                                            Dim Hextras3 As Double = Math.Max(0, Double.Parse((Math.Min(Double.Parse(Horam(Pfinta).TotalMilliseconds), Double.Parse(Tramo2Fin.Value.TotalMilliseconds)) - Tramo2Inicio.Value.TotalMilliseconds) * Tramo2Factor))
+                                                            Dim Hextras3 As Double = Math.Max(0, CDbl((Math.Min(Horam(Pfinta).TotalMilliseconds, Tramo2Fin.Value.TotalMilliseconds) - Tramo2Inicio.Value.TotalMilliseconds) * Tramo2Factor))
 
                                                             Horasextragua = TimeSpan.FromMilliseconds(Hextras1 + Hextras2 + Hextras3)
 
@@ -1366,7 +1366,7 @@ Partial Public Class GeneraXHTMLPicadasEF
                                                                 newHorasExtras.FECHAHORAFIN = Fech
                                                                 newHorasExtras.HORASASUMAR = TimeSpan.FromMilliseconds(Hextras2)
                                                                 newHorasExtras.FACTOR = Tramo1Factor
-                                                                newHorasExtras.DESCRIPCION = "SERVICIOS EXTRAORDINARIOS de " & Tramo1Inicio.ToString & " al " & TimeSpan.FromMilliseconds(Math.Min(Double.Parse(Horam(Pfinta).TotalMilliseconds), Double.Parse(Tramo1Fin.Value.TotalMilliseconds))).ToString & " Factor x " & Tramo1Factor.ToString
+                                                                newHorasExtras.DESCRIPCION = "SERVICIOS EXTRAORDINARIOS de " & Tramo1Inicio.ToString & " al " & TimeSpan.FromMilliseconds(Math.Min(Horam(Pfinta).TotalMilliseconds, Tramo1Fin.Value.TotalMilliseconds)).ToString & " Factor x " & Tramo1Factor.ToString
                                                                 ListadoHorasExtra.Add(newHorasExtras)
                                                             End If
 
@@ -1378,7 +1378,7 @@ Partial Public Class GeneraXHTMLPicadasEF
                                                                 newHorasExtras.FECHAHORAFIN = Fech
                                                                 newHorasExtras.HORASASUMAR = TimeSpan.FromMilliseconds(Hextras3)
                                                                 newHorasExtras.FACTOR = Tramo2Factor
-                                                                newHorasExtras.DESCRIPCION = "SERVICIOS EXTRAORDINARIOS de " & Tramo2Inicio.ToString & " al " & TimeSpan.FromMilliseconds(Math.Min(Double.Parse(Horam(Pfinta).TotalMilliseconds), Double.Parse(Tramo2Fin.Value.TotalMilliseconds))).ToString &
+                                                                newHorasExtras.DESCRIPCION = "SERVICIOS EXTRAORDINARIOS de " & Tramo2Inicio.ToString & " al " & TimeSpan.FromMilliseconds(Math.Min(Horam(Pfinta).TotalMilliseconds, Tramo2Fin.Value.TotalMilliseconds)).ToString &
                                                                     " Factor x " & Tramo2Factor.ToString
                                                                 ListadoHorasExtra.Add(newHorasExtras)
 
@@ -1391,9 +1391,9 @@ Partial Public Class GeneraXHTMLPicadasEF
                                                         ' The start is inside or after bracket 1, so bracket
                                                         ' 1 is counted from the actual start rather than
                                                         ' from the bracket start.
-                                                        Dim Hextras2 As Double = Math.Max(0, Double.Parse((Math.Min(Double.Parse(Horam(Pfinta).TotalMilliseconds), Double.Parse(Tramo1Fin.Value.TotalMilliseconds)) - Horam(Pinita).TotalMilliseconds) * Tramo1Factor))
+                                                        Dim Hextras2 As Double = Math.Max(0, CDbl((Math.Min(Horam(Pfinta).TotalMilliseconds, Tramo1Fin.Value.TotalMilliseconds) - Horam(Pinita).TotalMilliseconds) * Tramo1Factor))
 
-                                                        Dim Hextras3 As Double = Math.Max(0, Double.Parse((Math.Min(Double.Parse(Horam(Pfinta).TotalMilliseconds), Double.Parse(Tramo2Fin.Value.TotalMilliseconds)) - Tramo2Inicio.Value.TotalMilliseconds) * Tramo2Factor))
+                                                        Dim Hextras3 As Double = Math.Max(0, CDbl((Math.Min(Horam(Pfinta).TotalMilliseconds, Tramo2Fin.Value.TotalMilliseconds) - Tramo2Inicio.Value.TotalMilliseconds) * Tramo2Factor))
 
                                                         Horasextragua = TimeSpan.FromMilliseconds(Hextras2 + Hextras3)
 
@@ -1409,7 +1409,7 @@ Partial Public Class GeneraXHTMLPicadasEF
                                                             newHorasExtras.FECHAHORAFIN = Fech
                                                             newHorasExtras.HORASASUMAR = TimeSpan.FromMilliseconds(Hextras2)
                                                             newHorasExtras.FACTOR = Tramo1Factor
-                                                            newHorasExtras.DESCRIPCION = "SERVICIOS EXTRAORDINARIOS de " & Horam(Pinita).ToString & " al " & TimeSpan.FromMilliseconds(Math.Min(Double.Parse(Horam(Pfinta).TotalMilliseconds), Double.Parse(Tramo1Fin.Value.TotalMilliseconds))).ToString & " Factor x " & Tramo1Factor.ToString
+                                                            newHorasExtras.DESCRIPCION = "SERVICIOS EXTRAORDINARIOS de " & Horam(Pinita).ToString & " al " & TimeSpan.FromMilliseconds(Math.Min(Horam(Pfinta).TotalMilliseconds, Tramo1Fin.Value.TotalMilliseconds)).ToString & " Factor x " & Tramo1Factor.ToString
                                                             ListadoHorasExtra.Add(newHorasExtras)
                                                         End If
 
@@ -1420,7 +1420,7 @@ Partial Public Class GeneraXHTMLPicadasEF
                                                             newHorasExtras.FECHAHORAFIN = Fech
                                                             newHorasExtras.HORASASUMAR = TimeSpan.FromMilliseconds(Hextras3)
                                                             newHorasExtras.FACTOR = Tramo2Factor
-                                                            newHorasExtras.DESCRIPCION = "SERVICIOS EXTRAORDINARIOS de " & Tramo2Inicio.ToString & " al " & TimeSpan.FromMilliseconds(Math.Min(Double.Parse(Horam(Pfinta).TotalMilliseconds), Double.Parse(Tramo2Fin.Value.TotalMilliseconds))).ToString & " Factor x " & Tramo2Factor.ToString
+                                                            newHorasExtras.DESCRIPCION = "SERVICIOS EXTRAORDINARIOS de " & Tramo2Inicio.ToString & " al " & TimeSpan.FromMilliseconds(Math.Min(Horam(Pfinta).TotalMilliseconds, Tramo2Fin.Value.TotalMilliseconds)).ToString & " Factor x " & Tramo2Factor.ToString
                                                             ListadoHorasExtra.Add(newHorasExtras)
                                                         End If
 

@@ -32,9 +32,8 @@ Partial Public Class ListadosParlamento
             Try
                 ' First throws when the template has no "Fecha" parameter; the empty Catch lets
                 ' such templates print without a date.
-                Dim par As Parameter = CType((From p As Parameter In xtr.Parameters Where p.Name = "Fecha").First, Parameter)
-                Dim fecha = Now
-                par.Value = fecha
+                Dim par As Parameter = (From p As Parameter In xtr.Parameters Where p.Name = "Fecha").First
+                par.Value = Now
                 par.Visible = False
             Catch ex As Exception
             End Try
@@ -43,7 +42,7 @@ Partial Public Class ListadosParlamento
                     Try
                         ' A key with no matching report parameter throws in First; it is written
                         ' to debug output and skipped, so other keys still apply.
-                        Dim par As Parameter = CType((From p As Parameter In xtr.Parameters Where p.Name = Item.Key).First, Parameter)
+                        Dim par As Parameter = (From p As Parameter In xtr.Parameters Where p.Name = Item.Key).First
                         par.Value = Item.Value
                     Catch ex As Exception
                         Debug.Write(ex.Message)
