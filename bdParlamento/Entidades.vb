@@ -289,9 +289,6 @@ Public Class RegistroActividadRest
     Public Property FechaHora As Date
 End Class
 
-Public Class RestUsuarioSupervisado
-End Class
-
 Friend Module Tiempos
     Function Tiempo(ticks As Long?) As TimeSpan?
         If ticks Is Nothing Then Return Nothing

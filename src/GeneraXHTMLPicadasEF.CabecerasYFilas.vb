@@ -34,7 +34,6 @@ Partial Public Class GeneraXHTMLPicadasEF
     Private Sub Cabedepa(ByVal BloquesPlantilla As List(Of BloquesXHTML), ByVal Departamento As String)
         Try
             Dim LParam As New List(Of ParametroXHTML)
-            LParam = New List(Of ParametroXHTML)
             Dim p As New ParametroXHTML
             p.Codigo = "$001"
             ' Ampersands and angle brackets are escaped first, then these twelve Spanish letters
@@ -54,7 +53,6 @@ Partial Public Class GeneraXHTMLPicadasEF
     Private Sub Cabenomb(ByVal BloquesPlantilla As List(Of BloquesXHTML), Persona As PERSONAS)
         Try
             Dim LParam As New List(Of ParametroXHTML)
-            LParam = New List(Of ParametroXHTML)
             Dim p As New ParametroXHTML
             p.Codigo = "$001"
             p.Valor = Persona.APELLIDOSNOMBRE.Replace("á", "&aacute;").Replace("Á", "&Aacute;").Replace(
@@ -104,7 +102,6 @@ Partial Public Class GeneraXHTMLPicadasEF
             Dim LParam As New List(Of ParametroXHTML)
             Dim p As ParametroXHTML
             Dim ValorHor As String = ""
-            LParam = New List(Of ParametroXHTML)
             p = New ParametroXHTML
             p.Codigo = "$020"
             p.Valor = Nif

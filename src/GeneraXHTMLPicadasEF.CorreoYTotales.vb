@@ -24,11 +24,9 @@ Partial Public Class GeneraXHTMLPicadasEF
                 extemp = extemp.InnerException
             Loop While Not IsNothing(extemp)
             If Traza <> "" Then Cuerpo = Cuerpo & vbNewLine & "StackTrace: " & Traza
-            Dim cuentastemp = From c In bd.CUENTASCORREO Select c
             ' First throws if no account has this code, so the e-mail is never queued without a
             ' sender account.
-            Dim cuenta As CUENTASCORREO = (From c In cuentastemp Where c.CODIGO = "JALBEREN").First
-            Dim destinatario() As Byte = Nothing
+            Dim cuenta As CUENTASCORREO = (From c In bd.CUENTASCORREO Where c.CODIGO = "JALBEREN").First
             GeneraRegistroCorreo(bd, "Mensaje Automático. Error en " & Rutina, Cuerpo, cuenta, "soporte@proveedor.example")
         Catch ex1 As Exception
             Throw ex1
@@ -36,7 +34,6 @@ Partial Public Class GeneraXHTMLPicadasEF
     End Sub
     Friend Shared Sub GeneraRegistroCorreo(ByVal bd As parlamentoEntities, ByVal Asunto As String, ByVal Cuerpo As String, ByVal cuenta As CUENTASCORREO, ByVal Destinatario As String)
         Try
-            Dim DestinatarioTemp As String = ""
             Dim c As New CORREOS() With
             {.ASUNTO = Asunto, .CUERPO = Cuerpo, .DESTINATARIO = Destinatario, .DIRECCIONRESPUESTA = cuenta.REMITENTE,
             .FECHACREACION = Utilidades.AhoraOracle(bd), .IDCUENTA = cuenta.IDCUENTA, .REMITENTE = cuenta.REMITENTE}
@@ -57,17 +54,15 @@ Partial Public Class GeneraXHTMLPicadasEF
     ''' </summary>
     Private Function Fhad(ByVal Hora As TimeSpan) As Double
         Try
-            Dim Resultado As Double = Double.Parse(Hora.ToString.Replace(":", "")) / 10000
-            Return Resultado
+            Return Double.Parse(Hora.ToString.Replace(":", "")) / 10000
         Catch ex As Exception
             Throw ex
         End Try
     End Function
     Private Function Fdah(ByVal HoraDouble As Double) As TimeSpan
         Try
-            Dim HoraString As String = HoraDouble.ToString.Replace(",", "").PadLeft(6)
-            Dim HoraKOF As TimeSpan
-            Return HoraKOF
+            Dim Resultado As TimeSpan
+            Return Resultado
         Catch ex As Exception
             MsgBox(ex.Message)
         End Try

@@ -259,12 +259,6 @@ Partial Public Class GeneraXHTMLPicadasEF
                             Habitualfinmañana = TimeSpan.Parse("23:59:00") : Posiblefinmañana = TimeSpan.Parse("23:59:00")
                         End If
 
-                        Dim InicioexmañanaN As Integer = 0
-                        Dim FinextarmañanaN As Integer = 0
-
-                        If Horarios.POSIBLEFINTARDE > HoraCero Then InicioexmañanaN = 1
-                        If Horarios.POSIBLEFINMAÑANA > HoraCero Then FinextarmañanaN = 1
-
                         Dim Totalpicadas As Integer = 0
 
                         Dim ListaPicadas As List(Of PICADAS)
@@ -281,8 +275,6 @@ Partial Public Class GeneraXHTMLPicadasEF
                         If EsFiestaomes = False Or Totalpicadas <> 0 Then
                             Inci = ""
                             Htra = HoraCero
-                            Dim HtraMañana As TimeSpan = HoraCero
-                            Dim HtraTarde As TimeSpan = HoraCero
                             Horatra = Horarios.HORASTRABAJOMAÑANA
                             If Turno.Contains("TARDE") And Horarios.HORASTRABAJOTARDE Is Nothing = False Then Horatra = Horarios.HORASTRABAJOTARDE
 
@@ -448,19 +440,14 @@ Partial Public Class GeneraXHTMLPicadasEF
                                 'Cargamos las picadas
                                 Dim Incidencias(14) As String
                                 Dim Horam(14) As TimeSpan
-                                Dim HoramAux(14) As TimeSpan
-                                Dim TipoNum(14) As Integer
                                 Dim Tipo(14) As String
                                 Dim Cinc(14) As String
                                 Dim MamHorarioNuevo(14) As TimeSpan
-                                Dim FecAndHora(14) As String
-                                Dim CincNum(14) As Integer
 
                                 For Each PicX In ListaPicadas
                                     Dim IncidenciaOBJ As INCIDENCIASCONTROLHORARIO
 
                                     PicaNum = PicaNum + 1
-                                    FecAndHora(PicaNum) = PicX.HORA.Value.Day.ToString.PadLeft(2, "0") & "/" & PicX.HORA.Value.Month.ToString.PadLeft(2, "0") & "/" & PicX.HORA.Value.Year.ToString
                                     ' Seconds are dropped, so 08:59:47 becomes 08:59.
                                     ' MamHorarioNuevo keeps this raw minute time for the Hora
                                     ' column. Horam is adjusted later and feeds HoraReal and every
@@ -490,8 +477,6 @@ Partial Public Class GeneraXHTMLPicadasEF
                                 Dim PultMañana As Integer = 0
                                 Dim POIniTar As TimeSpan = HoraCero
                                 Dim Npicadas As Integer = PicaNum
-                                Dim NumeroIni As Integer = 0
-                                Dim NumeroFin As Integer = 0
 
                                 For PicaNum = 1 To Npicadas
 
@@ -534,13 +519,11 @@ Partial Public Class GeneraXHTMLPicadasEF
                                             Else
                                                 Horam(PicaNum) = HoraCero
                                             End If
-                                            NumeroIni = NumeroIni + NumeroIni
                                         End If
 
                                         If Tipo(PicaNum) = "HORA FIN MAÑANA" And PicaNum = 1 Then
                                             Horam(PicaNum) = HoraCero
                                             Incidencias(PicaNum) = Incidencias(PicaNum) & " HORA FIN EN 1ª PICADA"
-                                            NumeroFin = NumeroFin + NumeroFin
                                         End If
 
                                         ' A justified end takes the habitual end, or the habitual
@@ -553,14 +536,12 @@ Partial Public Class GeneraXHTMLPicadasEF
                                             End If
 
                                             Pfinma = PicaNum
-                                            NumeroFin = NumeroFin + NumeroFin
 
                                         End If
 
                                         If Tipo(PicaNum) = "HORA INICIO MAÑANA" And PicaNum = 2 Then
                                             Horam(PicaNum) = HoraCero
                                             Incidencias(PicaNum) = Incidencias(PicaNum) & " HORA INICIAL EN 2ª PICADA"
-                                            NumeroFin = NumeroFin + NumeroFin
                                         End If
 
                                         ' A plain morning picada that follows a justified
@@ -847,7 +828,6 @@ Partial Public Class GeneraXHTMLPicadasEF
                                         Htra = HoraCero : Dif = HoraCero : Horainc = HoraCero : Horabon = HoraCero : Horabongua = HoraCero
                                         Dim Htraa As TimeSpan = HoraCero
                                         Dim Htraprimera As TimeSpan = HoraCero
-                                        Dim oaMenos As Boolean = False
 
                                         Horatra = HoraCero
                                         ' Expected hours and the negative balance go only on the
@@ -898,9 +878,6 @@ Partial Public Class GeneraXHTMLPicadasEF
                                         If PicaNum = Pfinma And Pinima <> Pfinma Then
 
                                             If Hora > Horarios.POSIBLEFINMAÑANA Then
-
-                                                'Calculamos el posible inicio de la tarde
-                                                If Hora > Horarios.POSIBLEINICIOTARDE And Horarios.POSIBLEINICIOTARDE <> HoraCero Then oaMenos = True
 
                                                 Hora = Horarios.POSIBLEFINMAÑANA
                                                 Horam(PicaNum) = Hora
@@ -1180,17 +1157,12 @@ Partial Public Class GeneraXHTMLPicadasEF
                                         Horasextragua = HoraCero
                                     End If
 
-                                    Dim Hextrascom, Hextrasagua As TimeSpan
-                                    Dim aplicofactor As Boolean
-                                    Hextrascom = HoraCero : Hextrasagua = HoraCero : aplicofactor = False
-
                                     ' Expected hours stay only on the last picada of an afternoon
                                     ' turn. A morning turn has already counted them in the morning
                                     ' loop.
                                     If Turno.Contains("MAÑANA") Or PicaNum < Npicadas Then Horatra = HoraCero
 
                                     Htrata = HoraCero : Htratarc = HoraCero
-                                    Dim Actual As TimeSpan = HoraCero
                                     If PicaNum = Pfinta Then
 
                                         If Cinc(PicaNum) <> "SACT" And Cinc(PicaNum) <> "SACTO" Then

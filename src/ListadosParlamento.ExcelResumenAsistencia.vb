@@ -10,20 +10,17 @@ Partial Public Class ListadosParlamento
 
         Try
 
-            ' First throws if no template has code RESINCEF. The catch below wraps that error.
-            Dim p_ As PLANTILLAS = (From x In bd.PLANTILLAS Where x.CODIGO = "RESINCEF").First
-
             Dim ColorRojo As Color = Color.FromArgb(255, 255, 0, 0)
             Dim ColorAmarillo As Color = Color.FromArgb(255, 255, 255, 0)
             Dim ColorAzul As Color = Color.FromArgb(255, 0, 176, 240)
             Dim ColorVerde As Color = Color.FromArgb(255, 146, 208, 80)
-            Dim ColorMorado As Color = Color.FromArgb(255, 248, 40, 233)
             Dim ColorOcre As Color = Color.FromArgb(255, 255, 192, 0)
             Dim ColorGris As Color = Color.FromArgb(255, 128, 128, 128)
             Dim colorGranate As Color = Color.FromArgb(255, 128, 0, 0)
             Dim colorNaranja As Color = Color.FromArgb(255, 226, 107, 10)
 
             Dim wbk As New DevExpress.Spreadsheet.Workbook
+            ' First throws if no template has code RESINCEF. The catch below wraps that error.
             Dim plantilla As Byte() = (From x In bd.PLANTILLAS Where x.CODIGO = "RESINCEF").First.FICHEROS.FICHERO
             ' The template is read as legacy Xls but saved as Xlsx.
             wbk.LoadDocument(plantilla, DevExpress.Spreadsheet.DocumentFormat.Xls)
@@ -54,7 +51,6 @@ Partial Public Class ListadosParlamento
             ' new block.
             Dim mes_actual As String = FechaInicio.MesCastellano & " " & FechaInicio.Year.ToString
             Dim contMes As Integer = 0
-            Dim columnaComien As Integer = 0
             ' Both dates are included, so 1 to 31 January gives numeroDias = 30 and 31 columns, C
             ' to AG. If FechaFin is before FechaInicio, no day columns are written.
             For i As Double = 0 To numeroDias
@@ -119,8 +115,6 @@ Partial Public Class ListadosParlamento
             ' value.
             fila += 1
 
-            Dim listaEstados As List(Of TIPOSESTADOSASISTENCIA) = bd.TIPOSESTADOSASISTENCIA.ToList
-
             ' Groups come out in the order each department first appears in listaPersonas.
             For Each per In listaPersonas.GroupBy(Function(x) x.IDDEPARTAMENTO)
                 ' fila is 11 only for the first department. Its name goes into A10 beside the
@@ -142,7 +136,6 @@ Partial Public Class ListadosParlamento
                     fila += 1
                 End If
 
-                Dim id_personas As List(Of Integer) = (From x In listaPersonas Select x.IDPERSONA).ToList
                 For Each p In listaPersonas.Where(Function(x) x.IDDEPARTAMENTO = per.Key)
                     wbk.Worksheets(0).Cells("A" & fila.ToString.Trim).Value = p.APELLIDOSNOMBRE
                     wbk.Worksheets(0).Cells("A" & fila.ToString.Trim).Borders.SetAllBorders(Color.Black, DevExpress.Spreadsheet.BorderLineStyle.Thin)
@@ -234,8 +227,7 @@ Partial Public Class ListadosParlamento
             Next
 
 
-            Dim respuesta As Byte() = wbk.SaveDocument(DevExpress.Spreadsheet.DocumentFormat.Xlsx)
-            Return respuesta
+            Return wbk.SaveDocument(DevExpress.Spreadsheet.DocumentFormat.Xlsx)
 
         Catch exc As Exception
             ' Every failure becomes a plain Exception carrying the stack trace and at most one

@@ -128,7 +128,6 @@ Partial Public Class ListadosParlamento
 
 
         Try
-            Dim supers As New RestUsuarioSupervisado
             Dim lisAsisEntreFechas As New ListAsisEntreFechas
 
 
@@ -143,7 +142,6 @@ Partial Public Class ListadosParlamento
                     Persona.ApellidosNombre = p.APELLIDOSNOMBRE
                     Dim LisAsisWeb As New List(Of Asistencia)
                     Persona.LisAsistencias = LisAsisWeb
-                    Dim lincidencias = bd.INCIDENCIASCONTROLHORARIO.ToList
                     For Each x In bd.V_ASISTENCIAS_EXTENDIDA.Where(Function(x1) x1.IDPERSONA = p.IDPERSONA And x1.ULTIMOESTADO <> "ACEPTADA").ToList
                         Dim AsiWeb As New Asistencia
                         LisAsisWeb.Add(AsiWeb)
