@@ -38,8 +38,8 @@ Partial Public Class GeneraXHTMLPicadasEF
                 End If
                 ' First throws when no incident matches, and the Catch below then ends the whole
                 ' day.
-                Dim idin As INCIDENCIASCONTROLHORARIO = bd.INCIDENCIASCONTROLHORARIO.Where(Function(x) (x.IDINCIDENCIA = cs.IDINCIDENCIACONTROLHORARIO)).First
-                If idin.ENUMERACIONES.DESCRIPCION = "NORMAL" Then
+                Dim IncidenciaOBJ As INCIDENCIASCONTROLHORARIO = bd.INCIDENCIASCONTROLHORARIO.Where(Function(x) (x.IDINCIDENCIA = cs.IDINCIDENCIACONTROLHORARIO)).First
+                If IncidenciaOBJ.ENUMERACIONES.DESCRIPCION = "NORMAL" Then
                     If (cs.HORASTRABAJADASMAÑANA_D IsNot Nothing) AndAlso (cs.HORASTRABAJADASTARDE_D IsNot Nothing) _
                       AndAlso (cs.HORASTRABAJADASMAÑANA <> HoraCero OrElse cs.HORASTRABAJADASTARDE <> HoraCero) Then
                         ' Totals covering several days are divided evenly by NUMERODEDIAS. For
@@ -52,7 +52,7 @@ Partial Public Class GeneraXHTMLPicadasEF
                     ' With nothing recorded, or when the incident compensates schedule hours, the
                     ' scheduled morning hours are credited as worked.
                     If (Htra = HoraCero And cs.HORASTRABAJADASMAÑANA = HoraCero And cs.HORASTRABAJADASTARDE = HoraCero) Or
-                       ((Htra = HoraCero) And idin.COMPENSAHORASHORARIO) Then
+                       ((Htra = HoraCero) And IncidenciaOBJ.COMPENSAHORASHORARIO) Then
                         Htra = HorarioFecha.HORASTRABAJOMAÑANA
                     End If
                     If cs.HORASTRABAJADASTARDE > HoraCero Then
@@ -60,20 +60,20 @@ Partial Public Class GeneraXHTMLPicadasEF
                     End If
                     ' This is used only if the steps above still left zero, so it never overrides
                     ' a recorded or scheduled value.
-                    If (idin.HORASACOMPENSAR > HoraCero) And (Htra = HoraCero) Then
-                        Htra = idin.HORASACOMPENSAR
+                    If (IncidenciaOBJ.HORASACOMPENSAR > HoraCero) And (Htra = HoraCero) Then
+                        Htra = IncidenciaOBJ.HORASACOMPENSAR
                     End If
                     If (Turno.Contains("TARDE")) Then
                         ' Only takes effect when the schedule's morning hours are zero, because
                         ' the earlier step already replaced a zero Htra when COMPENSAHORASHORARIO
                         ' is set.
-                        If (Htra = HoraCero And idin.COMPENSAHORASHORARIO) Then
+                        If (Htra = HoraCero And IncidenciaOBJ.COMPENSAHORASHORARIO) Then
                             Htra = HorarioFecha.HORASTRABAJOTARDE
                         End If
 
                     End If
                 End If
-                If idin.ENUMERACIONES.DESCRIPCION = "INASISTENCIA" Then
+                If IncidenciaOBJ.ENUMERACIONES.DESCRIPCION = "INASISTENCIA" Then
                     If cs.HORASTRABAJADASMAÑANA = HoraCero Then
                         ' With no morning hours recorded, the whole obligatory morning counts as
                         ' absence. An 08:00 to 15:00 window gives Htra 7:00 and recoverable hours
@@ -93,7 +93,7 @@ Partial Public Class GeneraXHTMLPicadasEF
                         End If
                     End If
                 End If
-                Inci = idin.DESCRIPCION
+                Inci = IncidenciaOBJ.DESCRIPCION
                 Htratinc = Htratinc + Htra
                 ' Hora and HOR are zero on every row built by this method, so the Hora and
                 ' HoraReal columns always come out blank here.

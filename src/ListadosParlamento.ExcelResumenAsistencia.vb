@@ -143,7 +143,7 @@ Partial Public Class ListadosParlamento
                     wbk.Worksheets(0).Cells("B" & fila.ToString.Trim).Alignment.Horizontal = DevExpress.Spreadsheet.SpreadsheetHorizontalAlignment.Center
                     wbk.Worksheets(0).Cells("B" & fila.ToString.Trim).Borders.SetAllBorders(Color.Black, DevExpress.Spreadsheet.BorderLineStyle.Thin)
 
-                    Dim numeroDiasTrabajados As Integer = 0
+                    Dim numeroDiasAsistencia As Integer = 0
                     For i As Double = 0 To numeroDias
 
                         ' Cells(row, column) is zero-based while "A" & fila is a one-based
@@ -174,10 +174,10 @@ Partial Public Class ListadosParlamento
                             ' This repeats the filter from the Any check. With overlapping
                             ' records, First has no ordering, so which record sets the colour and
                             ' pattern is not fixed. The date range includes both ends.
-                            Dim idinci As V_ASISTENCIAS_EXTENDIDA = (From x In bd.V_ASISTENCIAS_EXTENDIDA Where x.IDPERSONA = p.IDPERSONA And fecha >= x.FECHAOCURRENCIA _
+                            Dim asistenciaDia As V_ASISTENCIAS_EXTENDIDA = (From x In bd.V_ASISTENCIAS_EXTENDIDA Where x.IDPERSONA = p.IDPERSONA And fecha >= x.FECHAOCURRENCIA _
                                                                      And fecha <= x.FECHAOCURRENCIAFIN And (x.ULTIMOESTADO = "PROPUESTA" Or x.ULTIMOESTADO = "ACEPTADA" Or x.ULTIMOESTADO = "VISTO BUENO") And x.TIPOINCIDENCIA <> "IGNORAR").First
                             ' First throws if the incidence type is missing.
-                            Dim inci As INCIDENCIASCONTROLHORARIO = (From x In bd.INCIDENCIASCONTROLHORARIO Where x.IDINCIDENCIA = idinci.IDINCIDENCIACONTROLHORARIO).First
+                            Dim inci As INCIDENCIASCONTROLHORARIO = (From x In bd.INCIDENCIASCONTROLHORARIO Where x.IDINCIDENCIA = asistenciaDia.IDINCIDENCIACONTROLHORARIO).First
 
                             ' Grey is the default for any other absence type. The tests below run
                             ' in order and the last match wins, so a description containing both
@@ -206,21 +206,21 @@ Partial Public Class ListadosParlamento
                             End If
                             ' Pattern marks the state over the colour: diagonal for PROPUESTA,
                             ' vertical for VISTO BUENO, solid for ACEPTADA.
-                            If idinci.ULTIMOESTADO = "PROPUESTA" Then
+                            If asistenciaDia.ULTIMOESTADO = "PROPUESTA" Then
                                 wbk.Worksheets(0).Cells((fila - 1), 2 + i).Fill.PatternType = DevExpress.Spreadsheet.PatternType.LightUp
                                 wbk.Worksheets(0).Cells((fila - 1), 2 + i).Fill.PatternColor = Color.Black
                             End If
-                            If idinci.ULTIMOESTADO = "VISTO BUENO" Then
+                            If asistenciaDia.ULTIMOESTADO = "VISTO BUENO" Then
                                 wbk.Worksheets(0).Cells((fila - 1), 2 + i).Fill.PatternType = DevExpress.Spreadsheet.PatternType.LightVertical
                                 wbk.Worksheets(0).Cells((fila - 1), 2 + i).Fill.PatternColor = Color.Black
                             End If
                             ' This counts days with a matching absence record, weekends and
                             ' holidays excluded.
-                            numeroDiasTrabajados += 1
+                            numeroDiasAsistencia += 1
                         End If
                         wbk.Worksheets(0).Cells((fila - 1), 2 + i).Alignment.Horizontal = DevExpress.Spreadsheet.SpreadsheetHorizontalAlignment.Center
                     Next
-                    wbk.Worksheets(0).Cells("B" & fila.ToString.Trim).Value = numeroDiasTrabajados
+                    wbk.Worksheets(0).Cells("B" & fila.ToString.Trim).Value = numeroDiasAsistencia
                     fila += 1
 
                 Next

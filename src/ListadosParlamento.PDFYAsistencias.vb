@@ -68,14 +68,14 @@ Partial Public Class ListadosParlamento
             Dim lisAsisEntreFechas As New ListAsisEntreFechas
             lisAsisEntreFechas.FechaInicio = FechaInicio
             lisAsisEntreFechas.FechaFin = FechaFin
-            Dim LisPersositas As New List(Of PersonaAsi)
-            lisAsisEntreFechas.ListaPersonas = LisPersositas
+            Dim LisPersonas As New List(Of PersonaAsi)
+            lisAsisEntreFechas.ListaPersonas = LisPersonas
             For Each p In lp
                 ' FECHAOCURRENCIAFIN is nullable. A null end date makes the comparison Nothing,
                 ' which counts as False, so open-ended absences are left out.
                 If p.ASISTENCIAS.Any(Function(x) x.FECHAOCURRENCIA >= FechaInicio And x.FECHAOCURRENCIAFIN <= FechaFin) Then
                     Dim Persona As New PersonaAsi
-                    LisPersositas.Add(Persona)
+                    LisPersonas.Add(Persona)
                     Persona.ApellidosNombre = p.APELLIDOSNOMBRE
                     Dim LisAsisWeb As New List(Of Asistencia)
                     Persona.LisAsistencias = LisAsisWeb
@@ -131,14 +131,14 @@ Partial Public Class ListadosParlamento
             Dim lisAsisEntreFechas As New ListAsisEntreFechas
 
 
-            Dim LisPersositas As New List(Of PersonaAsi)
-            lisAsisEntreFechas.ListaPersonas = LisPersositas
+            Dim LisPersonas As New List(Of PersonaAsi)
+            lisAsisEntreFechas.ListaPersonas = LisPersonas
             For Each p In lp
                 ' Only people with at least one request whose latest state is not "ACEPTADA" are
                 ' listed. This runs one query per person.
                 If bd.V_ASISTENCIAS_EXTENDIDA.Any(Function(x) x.IDPERSONA = p.IDPERSONA And x.ULTIMOESTADO <> "ACEPTADA") Then
                     Dim Persona As New PersonaAsi
-                    LisPersositas.Add(Persona)
+                    LisPersonas.Add(Persona)
                     Persona.ApellidosNombre = p.APELLIDOSNOMBRE
                     Dim LisAsisWeb As New List(Of Asistencia)
                     Persona.LisAsistencias = LisAsisWeb
